@@ -70,14 +70,14 @@ Public Module Endgame
     Private Function KpkProgress(ByVal pos As Position, ByVal strong As Integer) As Integer
         ' pawnSq is the strong side's lowest pawn square, which is its only pawn in this case.
         Dim pawnSq As Integer = BitOperations.TrailingZeroCount(pos.PieceBB(strong, 0))
-        Dim weakKing As Integer = pos.King(strong)
+        Dim weakKing As Integer = pos.KingSquare(strong)
 
         ' ourRank counts how far the pawn has advanced from its start rank: 0 on its second
         ' rank and 5 on its seventh. For example, a white pawn on e6 (rank index 5) gives 4.
         Dim ourRank As Integer = If(strong = 0, Bitboard.RankOf(pawnSq) - 1, 6 - Bitboard.RankOf(pawnSq))
 
         ' kingDist is the Chebyshev distance from the pawn to the square returned by
-        ' pos.King(strong).
+        ' pos.KingSquare(strong).
         Dim kingDist As Integer = Math.Max( _
             CInt(Math.Abs(Bitboard.FileOf(pawnSq) - Bitboard.FileOf(weakKing))), _
             CInt(Math.Abs(Bitboard.RankOf(pawnSq) - Bitboard.RankOf(weakKing))))
@@ -168,8 +168,8 @@ Public Module Endgame
 
     '  Mop-up: push the weak king to the edge and bring the strong king close.
     Private Function MopUp(ByVal pos As Position, ByVal strong As Integer) As Integer
-        Dim weakKing As Integer = pos.King(strong Xor 1)
-        Dim strongKing As Integer = pos.King(strong)
+        Dim weakKing As Integer = pos.KingSquare(strong Xor 1)
+        Dim strongKing As Integer = pos.KingSquare(strong)
         ' A negative king square yields no bonus.
         If weakKing < 0 OrElse strongKing < 0 Then Return 0
 
@@ -226,7 +226,7 @@ Public Module Endgame
         If bColor = reachableColor Then Return False
 
         Dim unreachable As Integer = If(strong = 0, file + 56, file)
-        Dim weakKing As Integer = pos.King(weak)
+        Dim weakKing As Integer = pos.KingSquare(weak)
         ' Drawn only if the weak king is on the promotion square or one of its king-move
         ' neighbours. For example, a white a-pawn with a bishop on c1 against a king on b7
         ' returns True.

@@ -546,9 +546,9 @@ Public Class Engine
         ElseIf wtime >= 0 OrElse btime >= 0 Then
             ' Only the side to move's clock counts. If only the opponent's clock was sent, mytime
             ' is -1 and is clamped to 0 below.
-            Dim mytime As Long = If(Pos.SideToMove = Colors.WHITE, wtime, btime)
+            Dim mytime As Long = If(Pos.SideToMove = Color.White, wtime, btime)
             If mytime < 0 Then mytime = 0
-            Dim myinc As Long = If(Pos.SideToMove = Colors.WHITE, winc, binc)
+            Dim myinc As Long = If(Pos.SideToMove = Color.White, winc, binc)
 
             ' Reserve a safety fraction of the clock to absorb scheduling and
             ' other overhead.

@@ -986,8 +986,8 @@ Public Module Evaluation
         Dim kingFlFile As Integer = Bitboard.FileOf(ksq)
         Dim kingFlRank As Integer = Bitboard.RankOf(ksq)
         Dim kingStartSq As Integer = If(c = WHITE, 4, 60)
-        Dim kingSide As Castling = If(c = WHITE, Castling.wK, Castling.bK)
-        Dim queenSide As Castling = If(c = WHITE, Castling.wQ, Castling.bQ)
+        Dim kingSide As Castling = If(c = WHITE, Castling.WhiteKing, Castling.BlackKing)
+        Dim queenSide As Castling = If(c = WHITE, Castling.WhiteQueen, Castling.BlackQueen)
         Dim bothSides As Castling = kingSide Or queenSide
         ' Shelter is scored at the king's square and also at each castling destination still
         ' allowed (g1 or c1, g8 or c8); the best of these is kept.
@@ -1373,13 +1373,13 @@ Public Module Evaluation
             ' then penalized by its type from the mailbox.
             If pos.AttacksTo(sq, occAll, c) = 0UL Then
                 Select Case PieceCodes.PieceTypeOf(pos.Mailbox(sq))
-                    Case PieceCodes.Knight, PieceCodes.Bishop
+                    Case PieceType.Knight, PieceType.Bishop
                         totalMg -= HangingMinorMg
                         totalEg -= HangingMinorEg
-                    Case PieceCodes.Rook
+                    Case PieceType.Rook
                         totalMg -= HangingRookMg
                         totalEg -= HangingRookEg
-                    Case PieceCodes.Queen
+                    Case PieceType.Queen
                         totalMg -= HangingQueenMg
                         totalEg -= HangingQueenEg
                     Case Else

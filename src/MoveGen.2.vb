@@ -64,10 +64,10 @@ Public Module MoveGen
             Dim bbProm As ULong = promoTargets
             Do While bbProm <> 0UL
                 Dim dst As Integer = Bitboard.PopLsb(bbProm)
-                moves(n) = New Move(dst - forward, dst, MoveFlags.PromotionQueen) : n += 1
-                moves(n) = New Move(dst - forward, dst, MoveFlags.PromotionRook) : n += 1
-                moves(n) = New Move(dst - forward, dst, MoveFlags.PromotionBishop) : n += 1
-                moves(n) = New Move(dst - forward, dst, MoveFlags.PromotionKnight) : n += 1
+                moves(n) = New Move(dst - forward, dst, MoveFlags.QueenPromo) : n += 1
+                moves(n) = New Move(dst - forward, dst, MoveFlags.RookPromo) : n += 1
+                moves(n) = New Move(dst - forward, dst, MoveFlags.BishopPromo) : n += 1
+                moves(n) = New Move(dst - forward, dst, MoveFlags.KnightPromo) : n += 1
             Loop
 
             ' Double push
@@ -108,10 +108,10 @@ Public Module MoveGen
                     ' A capture landing on the last rank becomes four capture-promotions instead
                     ' of a plain capture.
                     If (Bitboard.Bit(dst) And promRank) <> 0UL Then
-                        moves(n) = New Move(src, dst, MoveFlags.PromotionCaptureQueen) : n += 1
-                        moves(n) = New Move(src, dst, MoveFlags.PromotionCaptureRook) : n += 1
-                        moves(n) = New Move(src, dst, MoveFlags.PromotionCaptureBishop) : n += 1
-                        moves(n) = New Move(src, dst, MoveFlags.PromotionCaptureKnight) : n += 1
+                        moves(n) = New Move(src, dst, MoveFlags.QueenPromoCapture) : n += 1
+                        moves(n) = New Move(src, dst, MoveFlags.RookPromoCapture) : n += 1
+                        moves(n) = New Move(src, dst, MoveFlags.BishopPromoCapture) : n += 1
+                        moves(n) = New Move(src, dst, MoveFlags.KnightPromoCapture) : n += 1
                     Else
                         moves(n) = New Move(src, dst, MoveFlags.Capture) : n += 1
                     End If
@@ -209,24 +209,24 @@ Public Module MoveGen
                 ' White kingside: squares f1(5) and g1(6) must be empty; e1/f1/g1 unsafe
                 If (cr And 1) <> 0 AndAlso (rooksOwn And Bitboard.Bit(7)) <> 0UL AndAlso (occupied And (Bitboard.Bit(5) Or Bitboard.Bit(6))) = 0UL AndAlso
                    Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(5, 1) AndAlso Not pos.IsSquareAttacked(6, 1) Then
-                    moves(n) = New Move(4, 6, MoveFlags.CastleKingSide) : n += 1
+                    moves(n) = New Move(4, 6, MoveFlags.KingCastle) : n += 1
                 End If
                 ' Queenside needs b1, c1 and d1 empty, but only e1, d1 and c1 must be unattacked,
                 ' since the king never crosses b1.
                 If (cr And 2) <> 0 AndAlso (rooksOwn And Bitboard.Bit(0)) <> 0UL AndAlso (occupied And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) = 0UL AndAlso
                    Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(3, 1) AndAlso Not pos.IsSquareAttacked(2, 1) Then
-                    moves(n) = New Move(4, 2, MoveFlags.CastleQueenSide) : n += 1
+                    moves(n) = New Move(4, 2, MoveFlags.QueenCastle) : n += 1
                 End If
             Else
                 ' Black mirrors White on the eighth rank: king from 60 to 62 or 58, rooks on 63
                 ' and 56. The attack test passes 0 where White's passes 1.
                 If (cr And 4) <> 0 AndAlso (rooksOwn And Bitboard.Bit(63)) <> 0UL AndAlso (occupied And (Bitboard.Bit(61) Or Bitboard.Bit(62))) = 0UL AndAlso
                    Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(61, 0) AndAlso Not pos.IsSquareAttacked(62, 0) Then
-                    moves(n) = New Move(60, 62, MoveFlags.CastleKingSide) : n += 1
+                    moves(n) = New Move(60, 62, MoveFlags.KingCastle) : n += 1
                 End If
                 If (cr And 8) <> 0 AndAlso (rooksOwn And Bitboard.Bit(56)) <> 0UL AndAlso (occupied And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) = 0UL AndAlso
                    Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(59, 0) AndAlso Not pos.IsSquareAttacked(58, 0) Then
-                    moves(n) = New Move(60, 58, MoveFlags.CastleQueenSide) : n += 1
+                    moves(n) = New Move(60, 58, MoveFlags.QueenCastle) : n += 1
                 End If
             End If
         End If
@@ -334,20 +334,20 @@ Public Module MoveGen
         If side = CInt(Color.White) Then
             If (cr And 1) <> 0 AndAlso (rooksOwn And Bitboard.Bit(7)) <> 0UL AndAlso (occupied And (Bitboard.Bit(5) Or Bitboard.Bit(6))) = 0UL AndAlso
                Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(5, 1) AndAlso Not pos.IsSquareAttacked(6, 1) Then
-                moves(n) = New Move(4, 6, MoveFlags.CastleKingSide) : n += 1
+                moves(n) = New Move(4, 6, MoveFlags.KingCastle) : n += 1
             End If
             If (cr And 2) <> 0 AndAlso (rooksOwn And Bitboard.Bit(0)) <> 0UL AndAlso (occupied And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) = 0UL AndAlso
                Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(3, 1) AndAlso Not pos.IsSquareAttacked(2, 1) Then
-                moves(n) = New Move(4, 2, MoveFlags.CastleQueenSide) : n += 1
+                moves(n) = New Move(4, 2, MoveFlags.QueenCastle) : n += 1
             End If
         Else
             If (cr And 4) <> 0 AndAlso (rooksOwn And Bitboard.Bit(63)) <> 0UL AndAlso (occupied And (Bitboard.Bit(61) Or Bitboard.Bit(62))) = 0UL AndAlso
                Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(61, 0) AndAlso Not pos.IsSquareAttacked(62, 0) Then
-                moves(n) = New Move(60, 62, MoveFlags.CastleKingSide) : n += 1
+                moves(n) = New Move(60, 62, MoveFlags.KingCastle) : n += 1
             End If
             If (cr And 8) <> 0 AndAlso (rooksOwn And Bitboard.Bit(56)) <> 0UL AndAlso (occupied And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) = 0UL AndAlso
                Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(59, 0) AndAlso Not pos.IsSquareAttacked(58, 0) Then
-                moves(n) = New Move(60, 58, MoveFlags.CastleQueenSide) : n += 1
+                moves(n) = New Move(60, 58, MoveFlags.QueenCastle) : n += 1
             End If
         End If
 
@@ -377,7 +377,7 @@ Public Module MoveGen
         Dim flag As Integer = m.Flag
 
         ' Promotions
-        If flag >= CInt(MoveFlags.PromotionKnight) Then
+        If flag >= CInt(MoveFlags.KnightPromo) Then
             Dim promoVal As Integer = PieceValues.Value(m.PromotionType)
             If m.IsCapture Then
                 Dim victimType As PieceType = PieceCodes.PieceTypeOf(pos.Mailbox(m.ToSq))
@@ -503,7 +503,7 @@ Public Module MoveGen
         Dim from As Integer = m.FromSq
         Dim [to] As Integer = m.ToSq
         Dim fromPiece As Integer = pos.Mailbox(from)
-        If fromPiece = Piece.NoPiece Then Return False
+        If fromPiece = PieceCodes.Empty Then Return False
         Dim col As Integer = PieceCodes.ColorOf(fromPiece)
         If col <> pos.SideToMove Then Return False
         Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(fromPiece))
@@ -512,7 +512,7 @@ Public Module MoveGen
 
         Select Case m.Flag
             Case CInt(MoveFlags.Quiet), CInt(MoveFlags.DoublePawnPush)
-                If pos.Mailbox([to]) <> Piece.NoPiece Then Return False
+                If pos.Mailbox([to]) <> PieceCodes.Empty Then Return False
                 If pt = CInt(PieceType.Pawn) Then
                     Dim fwd As Integer = If(what_color = CInt(Color.White), 8, -8)
                     Dim prom As Integer = If(what_color = CInt(Color.White), 7, 0)
@@ -527,7 +527,7 @@ Public Module MoveGen
                         If [to] <> from + 2 * fwd Then Return False
                         ' The target was already checked empty above; this also requires the
                         ' square passed over to be empty.
-                        Return pos.Mailbox(from + fwd) = Piece.NoPiece
+                        Return pos.Mailbox(from + fwd) = PieceCodes.Empty
                     End If
                 Else
                     Return AttacksSquare(pos, pt, from, [to])
@@ -535,7 +535,7 @@ Public Module MoveGen
 
             Case CInt(MoveFlags.Capture)
                 Dim target As Integer = pos.Mailbox([to])
-                If target = Piece.NoPiece Then Return False
+                If target = PieceCodes.Empty Then Return False
                 ' Only an opposing piece can be captured, so a capture flag onto an own piece
                 ' fails.
                 If PieceCodes.ColorOf(target) <> opp Then Return False
@@ -548,13 +548,13 @@ Public Module MoveGen
             Case CInt(MoveFlags.EnPassant)
                 If pt <> CInt(PieceType.Pawn) Then Return False
                 If [to] <> pos.EnPassantSquare Then Return False
-                If pos.Mailbox([to]) <> Piece.NoPiece Then Return False
+                If pos.Mailbox([to]) <> PieceCodes.Empty Then Return False
                 Return (Bitboard.PawnAttacks(what_color, from) And Bitboard.Bit([to])) <> 0UL
 
-            Case CInt(MoveFlags.CastleKingSide), CInt(MoveFlags.CastleQueenSide)
+            Case CInt(MoveFlags.KingCastle), CInt(MoveFlags.QueenCastle)
                 If pt <> CInt(PieceType.King) Then Return False
                 If what_color = CInt(Color.White) Then
-                    If m.Flag = CInt(MoveFlags.CastleKingSide) Then
+                    If m.Flag = CInt(MoveFlags.KingCastle) Then
                         If (pos.CastlingRights And 1) = 0 Then Return False
                         If from <> 4 OrElse [to] <> 6 Then Return False
                         If (pos.AllPieces And (Bitboard.Bit(5) Or Bitboard.Bit(6))) <> 0UL Then Return False
@@ -570,7 +570,7 @@ Public Module MoveGen
                         If pos.IsSquareAttacked(2, 1) Then Return False
                     End If
                 Else
-                    If m.Flag = CInt(MoveFlags.CastleKingSide) Then
+                    If m.Flag = CInt(MoveFlags.KingCastle) Then
                         If (pos.CastlingRights And 4) = 0 Then Return False
                         If from <> 60 OrElse [to] <> 62 Then Return False
                         If (pos.AllPieces And (Bitboard.Bit(61) Or Bitboard.Bit(62))) <> 0UL Then Return False
@@ -595,16 +595,16 @@ Public Module MoveGen
                 Dim promRank As Integer = If(what_color = CInt(Color.White), 7, 0)
                 If Bitboard.RankOf([to]) <> promRank Then Return False
                 Dim fwd As Integer = If(what_color = CInt(Color.White), 8, -8)
-                ' Flags at or above PromotionCaptureKnight are treated as capture-promotions,
+                ' Flags at or above KnightPromoCapture are treated as capture-promotions,
                 ' those below as quiet promotions.
-                If m.Flag >= CInt(MoveFlags.PromotionCaptureKnight) Then
+                If m.Flag >= CInt(MoveFlags.KnightPromoCapture) Then
                     Dim target As Integer = pos.Mailbox([to])
-                    If target = Piece.NoPiece Then Return False
+                    If target = PieceCodes.Empty Then Return False
                     If PieceCodes.ColorOf(target) <> opp Then Return False
                     Return (Bitboard.PawnAttacks(what_color, from) And Bitboard.Bit([to])) <> 0UL
                 Else
                     If [to] <> from + fwd Then Return False
-                    Return pos.Mailbox([to]) = Piece.NoPiece
+                    Return pos.Mailbox([to]) = PieceCodes.Empty
                 End If
         End Select
     End Function

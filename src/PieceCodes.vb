@@ -6,6 +6,8 @@
 ''' </summary>
 Public Module PieceCodes
 
+    Public Const Empty As Integer = 0
+
     Public Function Make(color As Integer, pt As PieceType) As Integer
         ' Example: black (1) knight (1) gives 1*6 + 1 + 1 = 8.
         Return color * 6 + CInt(pt) + 1

@@ -108,7 +108,7 @@ Public Class Position
         PiecesBB(0) = 0UL : PiecesBB(1) = 0UL
         AllPieces = 0UL
         SideToMove = Color.White
-        CastlingRights = CastlingRight.NoCastling
+        CastlingRights = Castling.None
         EnPassantSquare = -1
         FiftyMove = 0
         FullMoveNumber = 1
@@ -287,10 +287,10 @@ Public Class Position
         Dim whiteRook = PieceCodes.Make(Color.White, PieceType.Rook)
         Dim blackRook = PieceCodes.Make(Color.Black, PieceType.Rook)
         Dim valid = 0
-        If whiteKingSquare AndAlso Mailbox(7) = whiteRook Then valid = valid Or CastlingRight.WhiteKingSide
-        If whiteKingSquare AndAlso Mailbox(0) = whiteRook Then valid = valid Or CastlingRight.WhiteQueenSide
-        If blackKingSquare AndAlso Mailbox(63) = blackRook Then valid = valid Or CastlingRight.BlackKingSide
-        If blackKingSquare AndAlso Mailbox(56) = blackRook Then valid = valid Or CastlingRight.BlackQueenSide
+        If whiteKingSquare AndAlso Mailbox(7) = whiteRook Then valid = valid Or Castling.WhiteKing
+        If whiteKingSquare AndAlso Mailbox(0) = whiteRook Then valid = valid Or Castling.WhiteQueen
+        If blackKingSquare AndAlso Mailbox(63) = blackRook Then valid = valid Or Castling.BlackKing
+        If blackKingSquare AndAlso Mailbox(56) = blackRook Then valid = valid Or Castling.BlackQueen
         CastlingRights = CastlingRights And valid
     End Sub
 
@@ -301,10 +301,10 @@ Public Class Position
         If s = "-" Then Return 0
         For Each c In s
             Select Case c
-                Case "K"c : r = r Or CastlingRight.WhiteKingSide
-                Case "Q"c : r = r Or CastlingRight.WhiteQueenSide
-                Case "k"c : r = r Or CastlingRight.BlackKingSide
-                Case "q"c : r = r Or CastlingRight.BlackQueenSide
+                Case "K"c : r = r Or Castling.WhiteKing
+                Case "Q"c : r = r Or Castling.WhiteQueen
+                Case "k"c : r = r Or Castling.BlackKing
+                Case "q"c : r = r Or Castling.BlackQueen
             End Select
         Next
         Return r
@@ -440,11 +440,11 @@ Public Class Position
     ''' </summary>
     Private Sub UpdateCastlingRookMove(col As Integer, sq As Integer)
         If col = Color.White Then
-            If sq = 0 Then CastlingRights = CastlingRights And Not CastlingRight.WhiteQueenSide
-            If sq = 7 Then CastlingRights = CastlingRights And Not CastlingRight.WhiteKingSide
+            If sq = 0 Then CastlingRights = CastlingRights And Not Castling.WhiteQueen
+            If sq = 7 Then CastlingRights = CastlingRights And Not Castling.WhiteKing
         Else
-            If sq = 56 Then CastlingRights = CastlingRights And Not CastlingRight.BlackQueenSide
-            If sq = 63 Then CastlingRights = CastlingRights And Not CastlingRight.BlackKingSide
+            If sq = 56 Then CastlingRights = CastlingRights And Not Castling.BlackQueen
+            If sq = 63 Then CastlingRights = CastlingRights And Not Castling.BlackKing
         End If
     End Sub
 
@@ -507,14 +507,14 @@ Public Class Position
                 End If
                 MovePieceKeyed(from, toSq) : EnPassantSquare = -1
 
-            Case MoveFlags.KingSideCastle, MoveFlags.QueenSideCastle
+            Case MoveFlags.KingCastle, MoveFlags.QueenCastle
                 Dim rookFrom As Integer, rookTo As Integer
                 If col = Color.White Then
                     ' Rook squares for castling: White kingside 7→5, queenside 0→3; Black kingside
                     ' 63→61, queenside 56→59.
-                    If flag = MoveFlags.KingSideCastle Then rookFrom = 7 : rookTo = 5 Else rookFrom = 0 : rookTo = 3
+                    If flag = MoveFlags.KingCastle Then rookFrom = 7 : rookTo = 5 Else rookFrom = 0 : rookTo = 3
                 Else
-                    If flag = MoveFlags.KingSideCastle Then rookFrom = 63 : rookTo = 61 Else rookFrom = 56 : rookTo = 59
+                    If flag = MoveFlags.KingCastle Then rookFrom = 63 : rookTo = 61 Else rookFrom = 56 : rookTo = 59
                 End If
                 MovePieceKeyed(from, toSq)
                 ' The rook is moved only if it is present. CastleRookFrom stays -1 otherwise, so
@@ -524,15 +524,15 @@ Public Class Position
                 End If
                 EnPassantSquare = -1
 
-            Case MoveFlags.PromoKnight, MoveFlags.PromoBishop, MoveFlags.PromoRook, MoveFlags.PromoQueen,
-                 MoveFlags.CapPromoKnight, MoveFlags.CapPromoBishop, MoveFlags.CapPromoRook, MoveFlags.CapPromoQueen
+            Case MoveFlags.KnightPromo, MoveFlags.BishopPromo, MoveFlags.RookPromo, MoveFlags.QueenPromo,
+                 MoveFlags.KnightPromoCapture, MoveFlags.BishopPromoCapture, MoveFlags.RookPromoCapture, MoveFlags.QueenPromoCapture
                 Dim promoPt As Integer = m.PromotionType
                 u.PromoCode = PieceCodes.Make(col, promoPt)
                 ' The pawn leaves first, any captured piece on toSq is removed next, and the
                 ' promoted piece is added last. Each square is therefore empty when written.
                 RemovePieceKeyed(from)
-                ' The capture-promotion flags are treated as the range from CapPromoKnight upward.
-                If flag >= MoveFlags.CapPromoKnight Then
+                ' The capture-promotion flags are treated as the range from KnightPromoCapture upward.
+                If flag >= MoveFlags.KnightPromoCapture Then
                     Dim cc = Mailbox(toSq) : u.CapturedCode = cc
                     RemovePieceKeyed(toSq) : UpdateCastlingRookMove(col Xor 1, toSq)
                 End If
@@ -545,7 +545,7 @@ Public Class Position
             If pt = PieceType.Rook Then
                 UpdateCastlingRookMove(col, from)
             ElseIf pt = PieceType.King Then
-                CastlingRights = CastlingRights And If(col = Color.White, Not (CastlingRight.WhiteKingSide Or CastlingRight.WhiteQueenSide), Not (CastlingRight.BlackKingSide Or CastlingRight.BlackQueenSide))
+                CastlingRights = CastlingRights And If(col = Color.White, Not (Castling.WhiteKing Or Castling.WhiteQueen), Not (Castling.BlackKing Or Castling.BlackQueen))
             End If
         End If
 
@@ -705,10 +705,10 @@ Public Class Position
         v.Append(If(SideToMove = Color.White, "w", "b"))
         v.Append(" "c)
         Dim cs = ""
-        If (CastlingRights And CastlingRight.WhiteKingSide) <> 0 Then cs = cs & "K"
-        If (CastlingRights And CastlingRight.WhiteQueenSide) <> 0 Then cs = cs & "Q"
-        If (CastlingRights And CastlingRight.BlackKingSide) <> 0 Then cs = cs & "k"
-        If (CastlingRights And CastlingRight.BlackQueenSide) <> 0 Then cs = cs & "q"
+        If (CastlingRights And Castling.WhiteKing) <> 0 Then cs = cs & "K"
+        If (CastlingRights And Castling.WhiteQueen) <> 0 Then cs = cs & "Q"
+        If (CastlingRights And Castling.BlackKing) <> 0 Then cs = cs & "k"
+        If (CastlingRights And Castling.BlackQueen) <> 0 Then cs = cs & "q"
         ' No rights set gives "-", matching what ParseCastling accepts.
         If cs = "" Then cs = "-"
         v.Append(cs)

@@ -302,11 +302,11 @@ Public Class Search
             ' nodes, and during singular verification, whose entry describes the node with the
             ' hash move included.
             If ply > 0 AndAlso Not isPv AndAlso excludedMove = 0 Then
-                If ttBound = Bounds.Exact Then Return ttScore
-                If ttBound = Bounds.Lower AndAlso ttScore >= beta Then Return ttScore
-                If ttBound = Bounds.Upper AndAlso ttScore <= alpha Then Return ttScore
-                If ttBound = Bounds.Lower AndAlso ttScore > alpha Then alpha = ttScore
-                If ttBound = Bounds.Upper AndAlso ttScore < beta Then beta = ttScore
+                If ttBound = TtFlags.Exact Then Return ttScore
+                If ttBound = TtFlags.LowerBound AndAlso ttScore >= beta Then Return ttScore
+                If ttBound = TtFlags.UpperBound AndAlso ttScore <= alpha Then Return ttScore
+                If ttBound = TtFlags.LowerBound AndAlso ttScore > alpha Then alpha = ttScore
+                If ttBound = TtFlags.UpperBound AndAlso ttScore < beta Then beta = ttScore
             End If
         End If
 
@@ -457,7 +457,7 @@ Public Class Search
                     Dim pcMove As Move = currentMoves(mIdx)
                     If Not (pcMove.IsCapture OrElse (pcMove.IsPromotion AndAlso pcMove.PromotionType = PieceType.Queen)) Then Continue For
                     If Pos.CapturesKing(pcMove) Then Continue For
-                    If SearchParams.ProbCutSeeEnabled AndAlso See.x(Pos, pcMove) < SearchParams.ProbCutSeeThreshold Then Continue For
+                    If SearchParams.ProbCutSeeEnabled AndAlso See.Evaluate(Pos, pcMove) < SearchParams.ProbCutSeeThreshold Then Continue For
                     Dim pcPt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(pcMove.FromSq)))
                     Pos.MakeMove(pcMove)
                     ' The side that just moved is SideToMove Xor 1, so this rejects a move that
@@ -484,7 +484,7 @@ Public Class Search
         ' The budget limits verification nodes to a share of this iteration's nodes. For example,
         ' with 20 percent and 1,000,000 nodes so far, verification may continue while it has used
         ' at most 200,000.
-        If SearchParams.SingularEnabled AndAlso excludedMove = 0 AndAlso Not InSingularVerify() AndAlso ply > 0 AndAlso ttMove <> 0 AndAlso Not inCheck AndAlso depth >= SearchParams.SingularMinDepth AndAlso singularExtension < SearchParams.SingularMaxExtensions AndAlso ttHit AndAlso ttDepth >= depth - SearchParams.SingularTtDepthMargin AndAlso (ttBound = Bounds.Exact OrElse ttBound = Bounds.Lower) AndAlso ttScore >= beta AndAlso Math.Abs(beta) < 29872 AndAlso Math.Abs(ttScore) < 29872 AndAlso
+        If SearchParams.SingularEnabled AndAlso excludedMove = 0 AndAlso Not InSingularVerify() AndAlso ply > 0 AndAlso ttMove <> 0 AndAlso Not inCheck AndAlso depth >= SearchParams.SingularMinDepth AndAlso singularExtension < SearchParams.SingularMaxExtensions AndAlso ttHit AndAlso ttDepth >= depth - SearchParams.SingularTtDepthMargin AndAlso (ttBound = TtFlags.Exact OrElse ttBound = TtFlags.LowerBound) AndAlso ttScore >= beta AndAlso Math.Abs(beta) < 29872 AndAlso Math.Abs(ttScore) < 29872 AndAlso
         (SearchParams.SingularVerifyBudgetPct <= 0 OrElse singularVerifyNodes * 100 <= (Nodes - nodesAtIterationStart) * SearchParams.SingularVerifyBudgetPct) Then
             Dim ttMoveObj As New Move(ttMove)
             If MoveGen.IsPseudoLegal(Pos, ttMoveObj) AndAlso Pos.MoveIsLegal(ttMoveObj) Then
@@ -550,7 +550,7 @@ Public Class Search
                 depth <= SearchParams.SeePruneMaxDepth AndAlso
                 Not inCheck AndAlso
                 (curMove.IsCapture OrElse curMove.IsPromotion) AndAlso
-                See.x(Pos, curMove) < -CInt(PieceValues.Value(PieceType.Pawn) * SearchParams.SeePrunePawns) * depth
+                See.Evaluate(Pos, curMove) < -CInt(PieceValues.Value(PieceType.Pawn) * SearchParams.SeePrunePawns) * depth
 
             Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(curMove.FromSq)))
             Pos.MakeMove(curMove)
@@ -873,11 +873,11 @@ Public Class Search
         Dim ttScore As Integer = 0
         Dim ttBound As SByte = 0
         If qsTtEnabled AndAlso TT.Probe(Pos.Key, 0, ply, ttMove, ttScore, ttBound) Then
-            If ttBound = Bounds.Exact Then Return ttScore
-            If ttBound = Bounds.Lower AndAlso ttScore >= beta Then Return ttScore
-            If ttBound = Bounds.Upper AndAlso ttScore <= alpha Then Return ttScore
-            If ttBound = Bounds.Lower AndAlso ttScore > alpha Then alpha = ttScore
-            If ttBound = Bounds.Upper AndAlso ttScore < beta Then beta = ttScore
+            If ttBound = TtFlags.Exact Then Return ttScore
+            If ttBound = TtFlags.LowerBound AndAlso ttScore >= beta Then Return ttScore
+            If ttBound = TtFlags.UpperBound AndAlso ttScore <= alpha Then Return ttScore
+            If ttBound = TtFlags.LowerBound AndAlso ttScore > alpha Then alpha = ttScore
+            If ttBound = TtFlags.UpperBound AndAlso ttScore < beta Then beta = ttScore
         End If
 
         Dim inCheck As Boolean = Pos.InCheck(Pos.SideToMove)
@@ -994,7 +994,7 @@ Public Class Search
                 Continue While
             End If
 
-            If Not qsMove.IsPromotion AndAlso See.x(Pos, qsMove) < SearchParams.QsSeeThreshold Then
+            If Not qsMove.IsPromotion AndAlso See.Evaluate(Pos, qsMove) < SearchParams.QsSeeThreshold Then
                 Continue While
             End If
 
