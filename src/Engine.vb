@@ -566,11 +566,12 @@ Public Class Engine
                 optTime = usableClock \ SearchParams.TmTimeDiv + myinc \ SearchParams.TmIncDiv
             End If
             ' The clamps run in this order: cap to a fraction of the clock, raise to the minimum,
-            ' then cap to usableClock. The last clamp wins, so with a nearly empty clock optTime
-            ' can end up below TmMinTime.
+            ' cap to usableClock, then raise to 1 ms. With a nearly empty clock optTime can end up
+            ' below TmMinTime, but never at 0, which means "no time limit".
             If optTime > usableClock \ SearchParams.TmMaxTimeDiv Then optTime = usableClock \ SearchParams.TmMaxTimeDiv
             If optTime < SearchParams.TmMinTime Then optTime = SearchParams.TmMinTime
             If optTime > usableClock Then optTime = usableClock
+            If optTime < 1 Then optTime = 1
             Search.OptimumTime = optTime
             ' The hard cap lets the search run past the soft target, still
             ' bounded well below the remaining clock.
