@@ -70,27 +70,28 @@ Public Module KpkBitbase
         Dim allDraw As Boolean = True
         Dim targets As ULong = Bitboard.KingAttacks(sk) And Not Bitboard.KingAttacks(wk) And Not Bitboard.Bit(psq)
         Do While targets <> 0UL
-            Dim r As Byte = Table(Index(1, Bitboard.PopLsb(targets), wk, psq))
-            If r = KpkValue.Win Then Return KpkValue.Win
-            If r <> KpkValue.Draw Then allDraw = False
+            If WinsAfter(Index(1, Bitboard.PopLsb(targets), wk, psq), allDraw) Then Return KpkValue.Win
         Loop
 
         Dim ahead As Integer = psq + 8
         If ahead <> sk AndAlso ahead <> wk Then
             ' A promotion that is not safe loses the new queen, so only pushes below the last
             ' rank are looked up.
-            If Bitboard.RankOf(ahead) < 7 Then
-                Dim r As Byte = Table(Index(1, sk, wk, ahead))
-                If r = KpkValue.Win Then Return KpkValue.Win
-                If r <> KpkValue.Draw Then allDraw = False
-            End If
-            If Bitboard.RankOf(psq) = 1 AndAlso ahead + 8 <> sk AndAlso ahead + 8 <> wk Then
-                Dim r As Byte = Table(Index(1, sk, wk, ahead + 8))
-                If r = KpkValue.Win Then Return KpkValue.Win
-                If r <> KpkValue.Draw Then allDraw = False
-            End If
+            If Bitboard.RankOf(ahead) < 7 AndAlso WinsAfter(Index(1, sk, wk, ahead), allDraw) Then Return KpkValue.Win
+            If Bitboard.RankOf(psq) = 1 AndAlso ahead + 8 <> sk AndAlso ahead + 8 <> wk AndAlso
+               WinsAfter(Index(1, sk, wk, ahead + 8), allDraw) Then Return KpkValue.Win
         End If
         Return If(allDraw, KpkValue.Draw, CByte(0))
+    End Function
+
+    ''' <summary>
+    ''' True when the position reached by a move of the pawn's side is a win; allDraw is cleared
+    ''' when that position is not a known draw.
+    ''' </summary>
+    Private Function WinsAfter(successor As Integer, ByRef allDraw As Boolean) As Boolean
+        Dim r As Byte = Table(successor)
+        If r <> KpkValue.Draw Then allDraw = False
+        Return r = KpkValue.Win
     End Function
 
     ''' <summary>
