@@ -4,10 +4,7 @@
 Public Class KpkBitbaseTests
 
     Private Shared Function ProbeFen(fen As String) As KpkValue
-        EnsureInit()
-        Dim p As New Position()
-        p.SetFen(fen)
-        Return KpkBitbase.Probe(p)
+        Return KpkBitbase.Probe(Play(fen))
     End Function
 
     <Fact>
@@ -30,9 +27,7 @@ Public Class KpkBitbaseTests
 
     <Fact>
     Public Sub DescribeNamesTheWinnerOrSaysThePositionIsNotKpk()
-        EnsureInit()
-        Dim p As New Position()
-        p.SetFen("8/8/8/8/4p3/4k3/8/4K3 w - - 0 1")
+        Dim p As Position = Play("8/8/8/8/4p3/4k3/8/4K3 w - - 0 1")
         Assert.Equal("win for Black", KpkBitbase.Describe(p))
         p.SetStartPosition()
         Assert.Contains("not a legal king and pawn vs king position", KpkBitbase.Describe(p))

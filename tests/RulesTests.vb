@@ -3,18 +3,6 @@
 ''' </summary>
 Public Class RulesTests
 
-    Private Shared Function Play(fen As String, ParamArray moves As String()) As Position
-        EnsureInit()
-        Dim p As New Position()
-        p.SetFen(fen)
-        For Each s As String In moves
-            Dim m As Move = Uci.MoveFromUci(p, s)
-            Assert.NotEqual(0, m.Value)
-            p.MakeMove(m)
-        Next
-        Return p
-    End Function
-
     <Fact>
     Public Sub MoveFromUciPicksThePromotionPieceAndRejectsWhatIsNotAMove()
         Dim p As Position = Play("3r3k/4P3/8/8/8/8/8/K7 w - - 0 1")

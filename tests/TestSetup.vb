@@ -16,6 +16,21 @@ Public Module TestSetup
     End Sub
 
     ''' <summary>
+    ''' The position of the FEN after the given UCI moves, each of which must be legal there.
+    ''' </summary>
+    Public Function Play(fen As String, ParamArray moves As String()) As Position
+        EnsureInit()
+        Dim p As New Position()
+        p.SetFen(fen)
+        For Each s As String In moves
+            Dim m As Move = Uci.MoveFromUci(p, s)
+            Assert.NotEqual(0, m.Value)
+            p.MakeMove(m)
+        Next
+        Return p
+    End Function
+
+    ''' <summary>
     ''' Runs the action with Console.Out captured and returns what it wrote.
     ''' </summary>
     Public Function Capture(action As Action) As String

@@ -112,22 +112,26 @@ Public Class UciSessionTests
         Assert.Contains(moves(0), {"e2e4", "d2d4", "c2c4", "g1f3"})
     End Sub
 
+    ''' <summary>
+    ''' The search runs with no bestmove until the release command, then reports exactly once.
+    ''' </summary>
+    Private Sub AssertBestMoveOnlyAfter(release As String, timeoutMs As Integer)
+        Threading.Thread.Sleep(300)
+        Assert.Empty(BestMoves(Captured()))
+        Send(release)
+        Assert.Single(BestMoves(WaitForBestMove(timeoutMs)))
+    End Sub
+
     <Fact>
     Public Sub GoInfiniteRunsUntilStop()
         Send("position startpos", "go infinite")
-        Threading.Thread.Sleep(300)
-        Assert.Empty(BestMoves(Captured()))
-        Send("stop")
-        Assert.Single(BestMoves(WaitForBestMove()))
+        AssertBestMoveOnlyAfter("stop", 20000)
     End Sub
 
     <Fact>
     Public Sub PonderHitTurnsThePonderSearchIntoATimedOne()
         Send("position startpos moves e2e4", "go ponder wtime 2000 btime 2000")
-        Threading.Thread.Sleep(300)
-        Assert.Empty(BestMoves(Captured()))
-        Send("ponderhit")
-        Assert.Single(BestMoves(WaitForBestMove(5000)))
+        AssertBestMoveOnlyAfter("ponderhit", 5000)
     End Sub
 
     <Fact>
