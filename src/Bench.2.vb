@@ -107,7 +107,7 @@ Public Module Bench
             totalTime += ms
 
             HashAdd(sig, CULng(nodes))
-            HashAdd(sig, CULng(benchSearch.LastScore) And CType(&HFFFFFFFFUL, ULong))
+            HashAdd(sig, CULng(CLng(benchSearch.LastScore) And &HFFFFFFFFL))
             ' The 16-bit move is widened, so its six upper bytes fold in as zeros.
             HashAdd(sig, best)
 

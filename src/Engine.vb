@@ -361,6 +361,7 @@ Public Class Engine
                 Dim depth As Integer = 0
                 ' A non-numeric depth leaves depth at 0.
                 Integer.TryParse(parts(1), depth)
+                StopSearch()
                 Dim sw As New Stopwatch()
                 sw.Start()
                 MoveGen.PerftDivide(Pos, depth)

@@ -1086,9 +1086,9 @@ Public Module Evaluation
                (ourBAtk2 And myBishopAtk2) = 0 AndAlso
                (ourRAtk2 And myRookAtk2) = 0 AndAlso
                (ourQAtk2 And (myBishopAtk2 Or myRookAtk2)) = 0 Then
-                ' No near-king safe-check squares either. Check if any of our
-                ' minor pieces are within king tropism distance - if not, skip everything.
-                Dim nearPieces As ULong = ourMinors
+                ' No near-king safe-check squares either. Check if any of our minor
+                ' pieces, rooks or queens are within king tropism distance - if not, skip everything.
+                Dim nearPieces As ULong = ourNonPawns
                 Dim anyNearKT As Boolean = False
                 While nearPieces <> 0 AndAlso Not anyNearKT
                     If ChebyshevDistance(Bitboard.PopLsb(nearPieces), oppKingSq) < 4 Then

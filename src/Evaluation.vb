@@ -1308,9 +1308,9 @@ Public Module Evaluation
         ' Quick exit threat evaluation: only if there are potential threats
         If (allPieces And addAtks) = 0UL Then
             ' The early exit needs all of these to hold: none of our pieces is attacked, none
-            ' of our piece attacks reaches a checking square of the enemy king, and no minor
-            ' of ours is within distance 3 of it. In that case both outputs are zero, even if
-            ' queen or rook tropism would have scored.
+            ' of our piece attacks reaches a checking square of the enemy king, and no minor,
+            ' rook or queen of ours is within distance 3 of it. In that case every term below
+            ' is zero.
             Dim ourAtks As ULong = Magic.GetBishopAttacks(enemySq, occAll)
             Dim rayAtks As ULong = Magic.GetRookAttacks(enemySq, occAll)
             ' The ray sets from the enemy king give the checking squares for each piece type;
@@ -1320,12 +1320,12 @@ Public Module Evaluation
                (RookAtkBB(c) And rayAtks) = 0UL AndAlso
                (QueenAtkBB(c) And (ourAtks Or rayAtks)) = 0UL Then
 
-                ' Only proceed if a minor piece is near the enemy king
+                ' Only proceed if a minor, rook or queen is near the enemy king
                 Dim foundCandidate As Boolean = False
-                Dim candidatePieces As ULong = minors
+                Dim candidatePieces As ULong = allPieces
                 While candidatePieces <> 0UL
                     Dim sq As Integer = Bitboard.PopLsb(candidatePieces)
-                    ' One minor within Chebyshev distance 3 of the enemy king is enough to run
+                    ' One such piece within Chebyshev distance 3 of the enemy king is enough to run
                     ' the full evaluation.
                     If ChebyshevDistance(sq, enemySq) < 4 Then
                         foundCandidate = True

@@ -360,7 +360,7 @@ Public Class Search
         If excludedMove = 0 AndAlso Not isPv AndAlso
            System.Math.Abs(beta) < 29872 AndAlso
            SearchParams.RfpEnabled AndAlso
-           depth <= neededStaticDepth AndAlso
+           depth <= SearchParams.RfpMaxDepth AndAlso
            staticEval <> NoStaticEval Then
             Dim rfpMargin As Integer = SearchParams.RfpMarginPerDepth
             If improving Then rfpMargin -= SearchParams.RfpImprovingBonus

@@ -27,9 +27,9 @@ Public Class TranspositionTable
     ''' gives a target of 49152, rounded up to 65536. All existing entries are discarded.
     ''' </summary>
     Public Sub Resize(ByVal mb As Integer)
-        Dim bytes As Integer = mb * 1024 * 1024
+        Dim bytes As Long = CLng(mb) * 1024 * 1024
         Dim bucketSizeBytes As Integer = 64
-        Dim target As Integer = bytes \ bucketSizeBytes
+        Dim target As Long = bytes \ bucketSizeBytes
         Dim capBuckets As Integer = 1 << 28
 
         Dim c As Integer = 1024
