@@ -372,6 +372,7 @@ Public Class Engine
                 StopSearch()
 
             Case "eval"
+                StopSearch()
                 Console.WriteLine("info string eval (white perspective): " & Evaluation.Evaluate(Pos).ToString())
 
             Case "bench"
@@ -383,6 +384,7 @@ Public Class Engine
 
             Case "d"
                 ' Display the current position as a FEN string.
+                StopSearch()
                 Console.WriteLine(Pos.ToFen())
         End Select
     End Sub
