@@ -1,5 +1,3 @@
-Imports Musashi.Utilities
-
 ''' <summary>
 ''' Magic-bitboard attack lookup for sliders. Squares are numbered rank * 8 + file. Init must run
 ''' before either Get function, because the masks, shifts and multipliers are all zero until then.

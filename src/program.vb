@@ -51,12 +51,12 @@ Module Program
         End If
 
         If args.Length >= 1 AndAlso args(0).ToLowerInvariant() = "bench" Then
-            Dim threads As Integer = 0
+            Dim depth As Integer = 0
             If args.Length >= 2 Then
-                ' A missing or invalid thread count is passed on as 0.
-                Integer.TryParse(args(1), threads)
+                ' A missing or invalid depth is passed on as 0.
+                Integer.TryParse(args(1), depth)
             End If
-            Bench.Run(threads)
+            Bench.Run(depth)
             Return
         End If
 
