@@ -21,7 +21,7 @@ Public Module Bench
 
     ' 14-position bench suite
     Public ReadOnly FenList As String() = {
-        "rnbqkbnr/pppppppp/8/8/8/8/PPPPPPPP/RNBQKBNR w KQkq - 0 1", ' startpos
+        StartFen, ' startpos
         "r3k2r/p1ppqpb1/bn2pnp1/3PN3/1p2P3/2N2Q1p/PPPBBPPP/R3K2R w KQkq - 0 1",    ' kiwipete
         "r3k2r/Pppp1ppp/1b3nbN/nP6/BBP1P3/q4N2/Pp1P2PP/R2Q1RK1 w kq - 0 1",        ' promotions/checks
         "rnbq1k1r/pp1Pbppp/2p5/8/2B5/8/PPP1NnPP/RNBQK2R w KQ - 1 8",               ' all-types tactical
@@ -68,7 +68,7 @@ Public Module Bench
     ''' </summary>
     Public Sub Run(ByVal depth As Integer)
         If depth <= 0 Then depth = DefaultDepth
-        If depth > 128 Then depth = 128
+        If depth > MaxPly Then depth = MaxPly
 
         ' All three objects are created together, so testing benchSearch alone is enough.
         ' benchSearch is built on benchPos and benchTt, so all three must exist before the

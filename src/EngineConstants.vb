@@ -9,7 +9,7 @@ Public Module EngineConstants
     Public Const MateScore = 30000
     ' Anything above this bound is mate score,
     ' anything below is found by substracting 30000 - mate_in_moves
-    Public Const MateBound = 29872
+    Public Const MateBound = MateScore - MaxPly
 
     Public Const StartFen As String = "rnbqkbnr/pppppppp/8/8/8/8/PPPPPPPP/RNBQKBNR w KQkq - 0 1"
 End Module

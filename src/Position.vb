@@ -188,7 +188,7 @@ Public Class Position
     ' ─── Set start position ────────────────────────────────────────────────
 
     Public Sub SetStartPosition()
-        SetFen("rnbqkbnr/pppppppp/8/8/8/8/PPPPPPPP/RNBQKBNR w KQkq - 0 1")
+        SetFen(StartFen)
     End Sub
 
     ' ─── Validate FEN ───────────────────────────────────────────────────────

@@ -130,10 +130,10 @@ Public Class Search
 
         Dim maxDepth As Integer = DepthLimit
         ' A depth limit of 0 or less means searching up to the 128-ply maximum.
-        If maxDepth <= 0 Then maxDepth = 128
+        If maxDepth <= 0 Then maxDepth = MaxPly
 
-        Dim alpha As Integer = -32000
-        Dim beta As Integer = 32000
+        Dim alpha As Integer = -InfScore
+        Dim beta As Integer = InfScore
         Dim previousScore As Integer = 0
         Dim window As Integer = SearchParams.AspirationWindowBase
         Dim previousElapsedMs As Long = 0L
@@ -164,13 +164,13 @@ Public Class Search
             ' than by the width of a window.
             Dim useAspiration As Boolean = SearchParams.AspirationEnabled AndAlso
                                            depth >= SearchParams.AspirationStartDepth AndAlso
-                                           Math.Abs(previousScore) < 29872
+                                           Math.Abs(previousScore) < MateBound
             If useAspiration Then
                 alpha = previousScore - window
                 beta = previousScore + window
             Else
-                alpha = -32000
-                beta = 32000
+                alpha = -InfScore
+                beta = InfScore
             End If
 
             Dim origAlpha As Integer = alpha
@@ -185,8 +185,8 @@ Public Class Search
                 Else
                     alpha = score - delta
                 End If
-                If alpha < -32000 Then alpha = -32000
-                If beta > 32000 Then beta = 32000
+                If alpha < -InfScore Then alpha = -InfScore
+                If beta > InfScore Then beta = InfScore
                 ' For example, with a growth of 150 percent, delta goes 25, 37, 55.
                 delta += delta * (SearchParams.AspirationMarginGrowthPct - 100) \ 100
                 score = Negamax(depth, alpha, beta, 0, True, False, 0)
@@ -196,8 +196,8 @@ Public Class Search
             ' more with the full window.
             If useAspiration AndAlso (score <= alpha OrElse score >= beta) Then
                 If Not StopRequested Then
-                    alpha = -32000
-                    beta = 32000
+                    alpha = -InfScore
+                    beta = InfScore
                     score = Negamax(depth, alpha, beta, 0, True, False, 0)
                 End If
             End If
@@ -225,10 +225,10 @@ Public Class Search
             PrintInfo(depth, score)
 
             ' Mate-stop: a forced root-perspective mate at engine depth mateDist stays valid iff depth >= mateDist.
-            Dim mateDist As Integer = 30000 - score
+            Dim mateDist As Integer = MateScore - score
             ' For example, a score of 29995 is a mate found at ply 5, so the search stops once
             ' depth reaches 5.
-            If Not Infinite AndAlso score > 29872 - SearchParams.MateStopMargin AndAlso depth >= mateDist Then
+            If Not Infinite AndAlso score > MateBound - SearchParams.MateStopMargin AndAlso depth >= mateDist Then
                 Exit For
             End If
         Next
@@ -268,7 +268,7 @@ Public Class Search
         ' TimeCheckNodes acts as a bit mask. For example, 1023 checks the clock every 1024 nodes.
         If (Nodes And SearchParams.TimeCheckNodes) = 0 Then CheckTime()
         If StopRequested Then Return 0
-        If ply >= 128 Then
+        If ply >= MaxPly Then
             Return Quiescence(alpha, beta, ply)
         End If
 
@@ -285,8 +285,8 @@ Public Class Search
 
         ' Mate-distance bounds: no line can be mated sooner than now or mate sooner than the next
         ' ply. A window that collapses returns at once.
-        alpha = Math.Max(alpha, -30000 + ply)
-        beta = Math.Min(beta, 30000 - ply - 1)
+        alpha = Math.Max(alpha, -MateScore + ply)
+        beta = Math.Min(beta, MateScore - ply - 1)
         If alpha >= beta Then Return alpha
 
         'TT Probe
@@ -358,7 +358,7 @@ Public Class Search
         End If
 
         If excludedMove = 0 AndAlso Not isPv AndAlso
-           System.Math.Abs(beta) < 29872 AndAlso
+           System.Math.Abs(beta) < MateBound AndAlso
            SearchParams.RfpEnabled AndAlso
            depth <= SearchParams.RfpMaxDepth AndAlso
            staticEval <> NoStaticEval Then
@@ -373,7 +373,7 @@ Public Class Search
             End If
         End If
 
-        If excludedMove = 0 AndAlso SearchParams.RazoringEnabled AndAlso Not isPv AndAlso Not inCheck AndAlso ttMove = 0 AndAlso Math.Abs(alpha) < 29872 AndAlso depth <= SearchParams.RazorMaxDepth AndAlso staticEval + SearchParams.RazorMargin(depth) <= alpha Then
+        If excludedMove = 0 AndAlso SearchParams.RazoringEnabled AndAlso Not isPv AndAlso Not inCheck AndAlso ttMove = 0 AndAlso Math.Abs(alpha) < MateBound AndAlso depth <= SearchParams.RazorMaxDepth AndAlso staticEval + SearchParams.RazorMargin(depth) <= alpha Then
             Dim razorMargin As Integer = SearchParams.RazorMargin(depth)
             Dim razorAlpha As Integer = alpha - razorMargin
             Dim razorScore As Integer = Quiescence(razorAlpha, razorAlpha + 1, ply)
@@ -387,7 +387,7 @@ Public Class Search
             End If
         End If
 
-        Dim bestScore As Integer = -32000
+        Dim bestScore As Integer = -InfScore
         Dim bestMoveValue As UShort = 0
         Dim oldAlpha As Integer = alpha
         Dim legalMoves As Integer = 0
@@ -446,7 +446,7 @@ Public Class Search
            Not isPv AndAlso
            Not inCheck AndAlso
            depth >= SearchParams.ProbCutMinDepth AndAlso
-           beta + SearchParams.ProbCutMargin < 29872 Then
+           beta + SearchParams.ProbCutMargin < MateBound Then
             Dim probCutMoveCount = MoveGen.GenerateMoves(Pos, currentMoves, True)
             If probCutMoveCount > 0 Then
                 MoveGen.OrderMoves(Pos, currentMoves, probCutMoveCount, currentScores, ttMove, Killers(0, ply), Killers(1, ply), History, counterMoveHint, ContinuationHistory, prevMove, FollowUpHistory, prevMove2, prevMove2Piece, CaptureHistory)
@@ -484,18 +484,18 @@ Public Class Search
         ' The budget limits verification nodes to a share of this iteration's nodes. For example,
         ' with 20 percent and 1,000,000 nodes so far, verification may continue while it has used
         ' at most 200,000.
-        If SearchParams.SingularEnabled AndAlso excludedMove = 0 AndAlso Not InSingularVerify() AndAlso ply > 0 AndAlso ttMove <> 0 AndAlso Not inCheck AndAlso depth >= SearchParams.SingularMinDepth AndAlso singularExtension < SearchParams.SingularMaxExtensions AndAlso ttHit AndAlso ttDepth >= depth - SearchParams.SingularTtDepthMargin AndAlso (ttBound = TtFlags.Exact OrElse ttBound = TtFlags.LowerBound) AndAlso ttScore >= beta AndAlso Math.Abs(beta) < 29872 AndAlso Math.Abs(ttScore) < 29872 AndAlso
+        If SearchParams.SingularEnabled AndAlso excludedMove = 0 AndAlso Not InSingularVerify() AndAlso ply > 0 AndAlso ttMove <> 0 AndAlso Not inCheck AndAlso depth >= SearchParams.SingularMinDepth AndAlso singularExtension < SearchParams.SingularMaxExtensions AndAlso ttHit AndAlso ttDepth >= depth - SearchParams.SingularTtDepthMargin AndAlso (ttBound = TtFlags.Exact OrElse ttBound = TtFlags.LowerBound) AndAlso ttScore >= beta AndAlso Math.Abs(beta) < MateBound AndAlso Math.Abs(ttScore) < MateBound AndAlso
         (SearchParams.SingularVerifyBudgetPct <= 0 OrElse singularVerifyNodes * 100 <= (Nodes - nodesAtIterationStart) * SearchParams.SingularVerifyBudgetPct) Then
             Dim ttMoveObj As New Move(ttMove)
             If MoveGen.IsPseudoLegal(Pos, ttMoveObj) AndAlso Pos.MoveIsLegal(ttMoveObj) Then
                 Dim verDepth As Integer = SearchParams.SingularVerifyDepth(depth)
-                If ply + verDepth < 128 Then
+                If ply + verDepth < MaxPly Then
                     ' For example, with beta 50, a margin of 2 and depth 10, the other moves must
                     ' all stay below 30 for the hash move to count as singular. The clamp keeps
                     ' the bound inside the mate-distance range for this ply.
                     Dim singularBeta As Integer = beta - SearchParams.SingularMarginPerDepth * depth
-                    If singularBeta < -30000 + ply + 1 Then singularBeta = -30000 + ply + 1
-                    If singularBeta > 30000 - ply - 1 Then singularBeta = 30000 - ply - 1
+                    If singularBeta < -MateScore + ply + 1 Then singularBeta = -MateScore + ply + 1
+                    If singularBeta > MateScore - ply - 1 Then singularBeta = MateScore - ply - 1
                     Dim preVerifyNodes As Long = Nodes
                     Dim verifyScore As Integer
                     ' The counter is a depth rather than a flag, and Finally keeps it balanced
@@ -546,7 +546,7 @@ Public Class Search
             ' factor of 1.0 and depth 3, moves with SEE below -300 are pruned.
             Dim seePruneCandidate As Boolean =
                 excludedMove = 0 AndAlso
-                bestScore > -32000 AndAlso
+                bestScore > -InfScore AndAlso
                 depth <= SearchParams.SeePruneMaxDepth AndAlso
                 Not inCheck AndAlso
                 (curMove.IsCapture OrElse curMove.IsPromotion) AndAlso
@@ -567,8 +567,8 @@ Public Class Search
             End If
 
             ' Moves dropped by late-move or futility pruning below still count here. Every pruning
-            ' step requires bestScore > -32000, so at least one move is searched and the node
-            ' never returns the -32000 sentinel.
+            ' step requires bestScore > -InfScore, so at least one move is searched and the node
+            ' never returns the -InfScore sentinel.
             legalMoves += 1
 
             Dim isFirstMove As Boolean = isPv AndAlso legalMoves = 1
@@ -586,7 +586,7 @@ Public Class Search
             End If
 
             If excludedMove = 0 AndAlso
-               bestScore > -32000 AndAlso
+               bestScore > -InfScore AndAlso
                SearchParams.LmpEnabled AndAlso
                depth <= SearchParams.LmpMaxDepth AndAlso
                legalMoves >= lmpMax AndAlso
@@ -607,7 +607,7 @@ Public Class Search
             ' with depth <= FutilityMaxDepth. The evaluation condition above guarantees that.
             If excludedMove = 0 AndAlso
                Not isPv AndAlso
-               bestScore > -32000 AndAlso
+               bestScore > -InfScore AndAlso
                SearchParams.FutilityEnabled AndAlso
                depth <= SearchParams.FutilityMaxDepth AndAlso
                staticEval + futilityMargin <= alpha AndAlso
@@ -769,9 +769,9 @@ Public Class Search
             ' When a singular-search exclusion was active and every candidate was the
             ' excluded hash move, fail low at alpha rather than returning a spurious mate.
             If excludedMove <> 0 Then Return alpha
-            ' -30000 + ply makes a nearer mate score worse for the mated side, so the search
+            ' -MateScore + ply makes a nearer mate score worse for the mated side, so the search
             ' prefers the shortest mate.
-            Return If(inCheck, -30000 + ply, 0)
+            Return If(inCheck, -MateScore + ply, 0)
         End If
 
         If Not InSingularVerify() Then
@@ -887,7 +887,7 @@ Public Class Search
         ' In check there is no stand-pat. Every generated evasion is searched, and having none
         ' scores as mate at this ply.
         If inCheck Then
-            bestScore = -32000
+            bestScore = -InfScore
             Dim moves As Move() = movesByPly(ply)
             Dim scores As Integer() = scoresByPly(ply)
 
@@ -935,8 +935,8 @@ Public Class Search
                 End If
             Next
 
-            If bestScore = -32000 Then
-                bestScore = -30000 + ply
+            If bestScore = -InfScore Then
+                bestScore = -MateScore + ply
                 Dim ttFlag0 As Integer = If(bestScore >= beta, 1, 2)
                 If qsTtEnabled Then TT.Store(Pos.Key, 0, bestScore, 0, ttFlag0, ply)
                 Return bestScore
@@ -948,7 +948,7 @@ Public Class Search
         End If
 
         ' ---- Lazy-eval shortcut (cheap non-cached eval + margin) ----
-        If SearchParams.LazyEvalEnabled AndAlso Math.Abs(beta) < 29872 Then
+        If SearchParams.LazyEvalEnabled AndAlso Math.Abs(beta) < MateBound Then
             ' A lazy cutoff returns without a TT store.
             Dim qsLazy As Integer = Evaluation.EvaluateLazy(Pos) * If(Pos.SideToMove = 0, 1, -1)
             If qsLazy - SearchParams.LazyEvalMargin >= beta Then
@@ -1064,19 +1064,19 @@ Public Class Search
     End Function
 
     Public Function ScoreToUci(score As Integer) As String
-        If score > 30000 Then score = 30000
-        If score < -30000 Then score = -30000
+        If score > MateScore Then score = MateScore
+        If score < -MateScore Then score = -MateScore
 
-        If score > 29872 Then
+        If score > MateBound Then
             ' Mate scores are 30000 minus the ply count, and the threshold 29872 leaves room for
             ' 128 plies. For example, 29995 gives (5 + 1) \ 2 = mate 3, counted in full moves.
-            Dim mateIn As Integer = (30000 - score + 1) \ 2
+            Dim mateIn As Integer = (MateScore - score + 1) \ 2
             Return "mate " & mateIn.ToString()
         End If
 
-        If score < -29872 Then
+        If score < -MateBound Then
             ' For example, -29996 gives (4 + 1) \ 2 = 2, printed as mate -2.
-            Dim matedIn As Integer = (30000 + score + 1) \ 2
+            Dim matedIn As Integer = (MateScore + score + 1) \ 2
             Return "mate " & (-matedIn).ToString()
         End If
 

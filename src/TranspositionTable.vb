@@ -89,12 +89,12 @@ Public Class TranspositionTable
                 flag = e.Flag
                 entryDepth = e.Depth
 
-                ' WriteEntry adds ply to scores beyond ±29872, and subtracting ply here makes them
+                ' WriteEntry adds ply to scores beyond ±MateBound, and subtracting ply here makes them
                 ' relative to the probing node. Example: a stored 29990 probed at ply 5 returns
                 ' 29985.
-                If score > 29872 Then
+                If score > MateBound Then
                     score -= ply
-                ElseIf score < -29872 Then
+                ElseIf score < -MateBound Then
                     score += ply
                 End If
                 Return True
@@ -161,9 +161,9 @@ Public Class TranspositionTable
     Private Sub WriteEntry(ByVal idx As Integer, ByVal key As ULong, ByVal move As UShort,
                            ByVal score As Integer, ByVal depth As Integer, ByVal flag As Integer,
                            ByVal ply As Integer)
-        If score > 29872 Then
+        If score > MateBound Then
             score += ply
-        ElseIf score < -29872 Then
+        ElseIf score < -MateBound Then
             score -= ply
         End If
 
