@@ -840,15 +840,14 @@ Public Class Search
             End If
         End If
 
-        ' Flag 1 means the score is a lower bound (fail high), 0 exact, and 2 an upper bound (fail
-        ' low).
+        ' A fail high stores a lower bound and a fail low an upper bound.
         Dim ttFlag As Integer
         If bestScore >= beta Then
-            ttFlag = 1
+            ttFlag = TtFlags.LowerBound
         ElseIf bestScore > oldAlpha Then
-            ttFlag = 0
+            ttFlag = TtFlags.Exact
         Else
-            ttFlag = 2
+            ttFlag = TtFlags.UpperBound
         End If
         ' A score from an exclusion search leaves out the hash move, so it is never stored under
         ' this position's key.
@@ -937,12 +936,12 @@ Public Class Search
 
             If bestScore = -InfScore Then
                 bestScore = -MateScore + ply
-                Dim ttFlag0 As Integer = If(bestScore >= beta, 1, 2)
+                Dim ttFlag0 As Integer = If(bestScore >= beta, TtFlags.LowerBound, TtFlags.UpperBound)
                 If qsTtEnabled Then TT.Store(Pos.Key, 0, bestScore, 0, ttFlag0, ply)
                 Return bestScore
             End If
 
-            Dim ttFlagInCheck As Integer = If(bestScore >= beta, 1, 2)
+            Dim ttFlagInCheck As Integer = If(bestScore >= beta, TtFlags.LowerBound, TtFlags.UpperBound)
             If qsTtEnabled Then TT.Store(Pos.Key, ttBestMove, bestScore, 0, ttFlagInCheck, ply)
             Return bestScore
         End If
@@ -959,7 +958,7 @@ Public Class Search
         bestScore = Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = 0, 1, -1)
         If bestScore >= beta Then
             ' The stand-pat cutoff is stored as a depth-0 lower bound.
-            If qsTtEnabled Then TT.Store(Pos.Key, 0, bestScore, 0, 1, ply)
+            If qsTtEnabled Then TT.Store(Pos.Key, 0, bestScore, 0, TtFlags.LowerBound, ply)
             Return bestScore
         End If
         If bestScore > alpha Then
@@ -1026,8 +1025,8 @@ Public Class Search
             End If
         End While
 
-        ' Quiescence never stores an exact bound, only a lower bound (1) or an upper bound (2).
-        Dim ttFlagOut As Integer = If(bestScore >= beta, 1, 2)
+        ' Quiescence never stores an exact bound, only a lower or an upper bound.
+        Dim ttFlagOut As Integer = If(bestScore >= beta, TtFlags.LowerBound, TtFlags.UpperBound)
         If qsTtEnabled Then TT.Store(Pos.Key, ttBestMove, bestScore, 0, ttFlagOut, ply)
         Return bestScore
     End Function

@@ -119,9 +119,9 @@ Public Class TranspositionTable
         For k As Integer = 0 To BucketSize - 1
             Dim e = entries(base + k)
             If e.Key = key Then
-                ' Keeps a deeper entry from the current search unless the new flag is 0 and the
-                ' old one is not.
-                If e.Age = generation AndAlso depth < e.Depth AndAlso (flag <> 0 OrElse e.Flag = 0) Then
+                ' Keeps a deeper entry from the current search unless the new flag is Exact and
+                ' the old one is not.
+                If e.Age = generation AndAlso depth < e.Depth AndAlso (flag <> TtFlags.Exact OrElse e.Flag = TtFlags.Exact) Then
                     Return
                 End If
                 WriteEntry(base + k, key, move, score, depth, flag, ply)
