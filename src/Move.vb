@@ -46,26 +46,26 @@ Public Structure Move
     Public ReadOnly Property IsCapture As Boolean
         Get
             ' Flags 12-15 are promotions that also capture.
-            Return Flag = 4 OrElse Flag = 5 OrElse
-                   Flag >= 12
+            Return Flag = MoveFlags.Capture OrElse Flag = MoveFlags.EnPassant OrElse
+                   Flag >= MoveFlags.KnightPromoCapture
         End Get
     End Property
 
     Public ReadOnly Property IsPromotion As Boolean
         Get
-            Return Flag >= 8
+            Return Flag >= MoveFlags.KnightPromo
         End Get
     End Property
 
     Public ReadOnly Property IsCastle As Boolean
         Get
-            Return Flag = 2 OrElse Flag = 3
+            Return Flag = MoveFlags.KingCastle OrElse Flag = MoveFlags.QueenCastle
         End Get
     End Property
 
     Public ReadOnly Property IsEnPassant As Boolean
         Get
-            Return Flag = 5
+            Return Flag = MoveFlags.EnPassant
         End Get
     End Property
 
@@ -73,8 +73,8 @@ Public Structure Move
         Get
             ' Castling counts as quiet, while a promotion is never quiet even without a
             ' capture.
-            Return Flag = 0 OrElse Flag = 1 OrElse
-                   Flag = 2 OrElse Flag = 3
+            Return Flag = MoveFlags.Quiet OrElse Flag = MoveFlags.DoublePawnPush OrElse
+                   Flag = MoveFlags.KingCastle OrElse Flag = MoveFlags.QueenCastle
         End Get
     End Property
 
@@ -84,11 +84,11 @@ Public Structure Move
             ' The low two flag bits pick the piece (knight, bishop, rook, queen) for plain and
             ' capturing promotions alike; non-promotion flags also fall through to Queen.
             Select Case Flag
-                Case 8, 12
+                Case MoveFlags.KnightPromo, MoveFlags.KnightPromoCapture
                     Return PieceType.Knight
-                Case 9, 13
+                Case MoveFlags.BishopPromo, MoveFlags.BishopPromoCapture
                     Return PieceType.Bishop
-                Case 10, 14
+                Case MoveFlags.RookPromo, MoveFlags.RookPromoCapture
                     Return PieceType.Rook
                 Case Else
                     Return PieceType.Queen

@@ -311,10 +311,10 @@ Public Module MoveOrderTest
         Return MoveGen.ScoreMove(pos, m, 0, 0, 0, history, 0, continuation, 0, followUp, 0, 0, captureHistory)
     End Function
 
-    ' A promotion move's encoding: flag 8 for a quiet promotion, 12 for a
-    ' capturing one, plus the promoted piece.
+    ' A promotion move's encoding: the knight promotion flag, quiet or
+    ' capturing, plus the promoted piece.
     Private Function PromoMove(fromSq As Integer, toSq As Integer, pt As PieceType, isCapture As Boolean) As Move
-        Dim flag = If(isCapture, 12, 8)
+        Dim flag = If(isCapture, MoveFlags.KnightPromoCapture, MoveFlags.KnightPromo)
         Return New Move(fromSq, toSq, flag + pt - 1)
     End Function
 

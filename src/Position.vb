@@ -570,14 +570,14 @@ Public Class Position
         Select Case flag
             ' The saved flag value selects the restore path. The moving piece goes back first, so
             ' toSq is empty before any captured piece is put back on it.
-            Case 0, 1, 4
+            Case MoveFlags.Quiet, MoveFlags.DoublePawnPush, MoveFlags.Capture
                 MoveRawPiece(toSq, from)
                 If u.CapturedCode <> PieceCodes.Empty Then AddRawPiece(toSq, u.CapturedCode)
-            Case 5
+            Case MoveFlags.EnPassant
                 MoveRawPiece(toSq, from)
                 ' The captured pawn returns to the square saved in EpCapturedSq, not to toSq.
                 If u.CapturedCode <> PieceCodes.Empty Then AddRawPiece(u.EpCapturedSq, u.CapturedCode)
-            Case 2, 3
+            Case MoveFlags.KingCastle, MoveFlags.QueenCastle
                 MoveRawPiece(toSq, from)
                 If u.CastleRookFrom >= 0 Then MoveRawPiece(u.CastleRookTo, u.CastleRookFrom)
             Case Else
