@@ -1,5 +1,3 @@
-' MaxMoves = 256 defined here.
-
 Public Module MoveGen
 
     ''' <summary>
@@ -18,28 +16,28 @@ Public Module MoveGen
         ' The list is pseudo-legal: a move may leave the own king in check.
         Dim n As Integer = 0
         Dim side As Integer = pos.SideToMove
-        Dim [next] As Integer = side Xor 1
-        Dim enemies As ULong = pos.PiecesBB([next])
+        Dim opp As Integer = side Xor 1
+        Dim enemies As ULong = pos.PiecesBB(opp)
         Dim friendlies As ULong = pos.PiecesBB(side)
         Dim occupied As ULong = pos.AllPieces
         Dim empty As ULong = Not occupied
 
         ' ---- Pawns ----------------------------------------------------
-        Dim pawns As ULong = pos.PieceBB(side, CInt(PieceType.Pawn))
+        Dim pawns As ULong = pos.PieceBB(side, PieceType.Pawn)
 
         If pawns <> 0UL Then
             ' One rank is 8 square indices, and White advances toward higher indices.
-            Dim forward As Integer = If(side = CInt(Color.White), 8, -8)
-            Dim promRank As ULong = If(side = CInt(Color.White),
+            Dim forward As Integer = If(side = Color.White, 8, -8)
+            Dim promRank As ULong = If(side = Color.White,
                                        Bitboard.RankMask(7),
                                        Bitboard.RankMask(0))
-            Dim dblRank As ULong = If(side = CInt(Color.White),
+            Dim dblRank As ULong = If(side = Color.White,
                                       Bitboard.RankMask(1),
                                       Bitboard.RankMask(6))
 
             ' Single push
             Dim singlePushes As ULong
-            If side = CInt(Color.White) Then
+            If side = Color.White Then
                 singlePushes = Bitboard.ShiftNorth(pawns) And empty
             Else
                 singlePushes = Bitboard.ShiftSouth(pawns) And empty
@@ -78,7 +76,7 @@ Public Module MoveGen
                 If dblPushed <> 0UL Then
                     Dim dblStepped As ULong
                     Dim dblTargets As ULong
-                    If side = CInt(Color.White) Then
+                    If side = Color.White Then
                         ' Masking the first step with empty stops a pawn from jumping over a
                         ' blocker. The second mask requires the landing square to be empty too.
                         dblStepped = Bitboard.ShiftNorth(dblPushed) And empty
@@ -131,7 +129,7 @@ Public Module MoveGen
         End If
 
         ' ---- Knights --------------------------------------------------
-        Dim knights As ULong = pos.PieceBB(side, CInt(PieceType.Knight))
+        Dim knights As ULong = pos.PieceBB(side, PieceType.Knight)
         Do While knights <> 0UL
             Dim src As Integer = Bitboard.PopLsb(knights)
             Dim attacks As ULong = Bitboard.KnightAttacks(src) And Not friendlies
@@ -164,13 +162,13 @@ Public Module MoveGen
         End If
 
         ' ---- Bishops (and queens on diagonals) ------------------------
-        Dim bishops As ULong = pos.PieceBB(side, CInt(PieceType.Bishop))
-        Dim queens As ULong = pos.PieceBB(side, CInt(PieceType.Queen))
+        Dim bishops As ULong = pos.PieceBB(side, PieceType.Bishop)
+        Dim queens As ULong = pos.PieceBB(side, PieceType.Queen)
         ' Queens enter both slider loops, diagonal rays here and file and rank rays below. The two
         ' ray sets never overlap, so no queen move is listed twice.
-        Dim bqom As ULong = bishops Or queens
-        Do While bqom <> 0UL
-            Dim src As Integer = Bitboard.PopLsb(bqom)
+        Dim bishopsQueens As ULong = bishops Or queens
+        Do While bishopsQueens <> 0UL
+            Dim src As Integer = Bitboard.PopLsb(bishopsQueens)
             Dim attacks As ULong = (Magic.GetBishopAttacks(src, occupied)) And Not friendlies
             Do While attacks <> 0UL
                 Dim dst As Integer = Bitboard.PopLsb(attacks)
@@ -184,10 +182,10 @@ Public Module MoveGen
         Loop
 
         ' ---- Rooks (and queens on files/ranks) ------------------------
-        Dim rooks As ULong = pos.PieceBB(side, CInt(PieceType.Rook))
-        Dim rqom As ULong = rooks Or queens
-        Do While rqom <> 0UL
-            Dim src As Integer = Bitboard.PopLsb(rqom)
+        Dim rooks As ULong = pos.PieceBB(side, PieceType.Rook)
+        Dim rooksQueens As ULong = rooks Or queens
+        Do While rooksQueens <> 0UL
+            Dim src As Integer = Bitboard.PopLsb(rooksQueens)
             Dim attacks As ULong = (Magic.GetRookAttacks(src, occupied)) And Not friendlies
             Do While attacks <> 0UL
                 Dim dst As Integer = Bitboard.PopLsb(attacks)
@@ -203,29 +201,30 @@ Public Module MoveGen
         ' ---- Castling -------------------------------------------------
         If Not capturesOnly Then
             Dim cr As Integer = pos.CastlingRights
-            Dim rooksOwn As ULong = pos.PieceBB(side, CInt(PieceType.Rook))
+            Dim rooksOwn As ULong = pos.PieceBB(side, PieceType.Rook)
 
-            If side = CInt(Color.White) Then
+            If side = Color.White Then
                 ' White kingside: squares f1(5) and g1(6) must be empty; e1/f1/g1 unsafe
-                If (cr And 1) <> 0 AndAlso (rooksOwn And Bitboard.Bit(7)) <> 0UL AndAlso (occupied And (Bitboard.Bit(5) Or Bitboard.Bit(6))) = 0UL AndAlso
-                   Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(5, 1) AndAlso Not pos.IsSquareAttacked(6, 1) Then
+                If (cr And Castling.WhiteKing) <> 0 AndAlso (rooksOwn And Bitboard.Bit(7)) <> 0UL AndAlso (occupied And (Bitboard.Bit(5) Or Bitboard.Bit(6))) = 0UL AndAlso
+                   Not pos.IsSquareAttacked(4, Color.Black) AndAlso Not pos.IsSquareAttacked(5, Color.Black) AndAlso Not pos.IsSquareAttacked(6, Color.Black) Then
                     moves(n) = New Move(4, 6, MoveFlags.KingCastle) : n += 1
                 End If
                 ' Queenside needs b1, c1 and d1 empty, but only e1, d1 and c1 must be unattacked,
                 ' since the king never crosses b1.
-                If (cr And 2) <> 0 AndAlso (rooksOwn And Bitboard.Bit(0)) <> 0UL AndAlso (occupied And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) = 0UL AndAlso
-                   Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(3, 1) AndAlso Not pos.IsSquareAttacked(2, 1) Then
+                If (cr And Castling.WhiteQueen) <> 0 AndAlso (rooksOwn And Bitboard.Bit(0)) <> 0UL AndAlso (occupied And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) = 0UL AndAlso
+                   Not pos.IsSquareAttacked(4, Color.Black) AndAlso Not pos.IsSquareAttacked(3, Color.Black) AndAlso Not pos.IsSquareAttacked(2, Color.Black) Then
                     moves(n) = New Move(4, 2, MoveFlags.QueenCastle) : n += 1
                 End If
             Else
                 ' Black mirrors White on the eighth rank: king from 60 to 62 or 58, rooks on 63
-                ' and 56. The attack test passes 0 where White's passes 1.
-                If (cr And 4) <> 0 AndAlso (rooksOwn And Bitboard.Bit(63)) <> 0UL AndAlso (occupied And (Bitboard.Bit(61) Or Bitboard.Bit(62))) = 0UL AndAlso
-                   Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(61, 0) AndAlso Not pos.IsSquareAttacked(62, 0) Then
+                ' and 56. The attack tests look for White attackers where White's look for Black
+                ' ones.
+                If (cr And Castling.BlackKing) <> 0 AndAlso (rooksOwn And Bitboard.Bit(63)) <> 0UL AndAlso (occupied And (Bitboard.Bit(61) Or Bitboard.Bit(62))) = 0UL AndAlso
+                   Not pos.IsSquareAttacked(60, Color.White) AndAlso Not pos.IsSquareAttacked(61, Color.White) AndAlso Not pos.IsSquareAttacked(62, Color.White) Then
                     moves(n) = New Move(60, 62, MoveFlags.KingCastle) : n += 1
                 End If
-                If (cr And 8) <> 0 AndAlso (rooksOwn And Bitboard.Bit(56)) <> 0UL AndAlso (occupied And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) = 0UL AndAlso
-                   Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(59, 0) AndAlso Not pos.IsSquareAttacked(58, 0) Then
+                If (cr And Castling.BlackQueen) <> 0 AndAlso (rooksOwn And Bitboard.Bit(56)) <> 0UL AndAlso (occupied And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) = 0UL AndAlso
+                   Not pos.IsSquareAttacked(60, Color.White) AndAlso Not pos.IsSquareAttacked(59, Color.White) AndAlso Not pos.IsSquareAttacked(58, Color.White) Then
                     moves(n) = New Move(60, 58, MoveFlags.QueenCastle) : n += 1
                 End If
             End If
@@ -248,17 +247,17 @@ Public Module MoveGen
         Dim empty As ULong = Not occupied
 
         ' Pawn quiet pushes
-        Dim pawnBB As ULong = pos.PieceBB(side, CInt(PieceType.Pawn))
+        Dim pawnBB As ULong = pos.PieceBB(side, PieceType.Pawn)
         If pawnBB <> 0UL Then
-            Dim forward As Integer = If(side = CInt(Color.White), 8, -8)
-            Dim promRank As ULong = If(side = CInt(Color.White),
+            Dim forward As Integer = If(side = Color.White, 8, -8)
+            Dim promRank As ULong = If(side = Color.White,
                                        Bitboard.RankMask(7),
                                        Bitboard.RankMask(0))
-            Dim dblRank As ULong = If(side = CInt(Color.White),
+            Dim dblRank As ULong = If(side = Color.White,
                                       Bitboard.RankMask(1),
                                       Bitboard.RankMask(6))
             Dim singlePushes As ULong
-            If side = CInt(Color.White) Then
+            If side = Color.White Then
                 singlePushes = Bitboard.ShiftNorth(pawnBB) And empty
             Else
                 singlePushes = Bitboard.ShiftSouth(pawnBB) And empty
@@ -274,7 +273,7 @@ Public Module MoveGen
             If dblPushed <> 0UL Then
                 Dim dblStepped As ULong
                 Dim dblTargets As ULong
-                If side = CInt(Color.White) Then
+                If side = Color.White Then
                     dblStepped = Bitboard.ShiftNorth(dblPushed) And empty
                     dblTargets = Bitboard.ShiftNorth(dblStepped) And empty
                 Else
@@ -289,9 +288,9 @@ Public Module MoveGen
         End If
 
         ' Knight
-        Dim knieBB As ULong = pos.PieceBB(side, CInt(PieceType.Knight))
-        Do While knieBB <> 0UL
-            Dim src As Integer = Bitboard.PopLsb(knieBB)
+        Dim knightBB As ULong = pos.PieceBB(side, PieceType.Knight)
+        Do While knightBB <> 0UL
+            Dim src As Integer = Bitboard.PopLsb(knightBB)
             ' Masking with empty rather than Not friendlies drops captures.
             Dim attacks As ULong = Bitboard.KnightAttacks(src) And empty
             Do While attacks <> 0UL
@@ -309,7 +308,7 @@ Public Module MoveGen
         End If
 
         ' Bishops / Queens
-        Dim bqBB As ULong = pos.PieceBB(side, CInt(PieceType.Bishop)) Or pos.PieceBB(side, CInt(PieceType.Queen))
+        Dim bqBB As ULong = pos.PieceBB(side, PieceType.Bishop) Or pos.PieceBB(side, PieceType.Queen)
         Do While bqBB <> 0UL
             Dim src As Integer = Bitboard.PopLsb(bqBB)
             Dim attacks As ULong = Magic.GetBishopAttacks(src, occupied) And empty
@@ -319,7 +318,7 @@ Public Module MoveGen
         Loop
 
         ' Rooks / Queens
-        Dim rqBB As ULong = pos.PieceBB(side, CInt(PieceType.Rook)) Or pos.PieceBB(side, CInt(PieceType.Queen))
+        Dim rqBB As ULong = pos.PieceBB(side, PieceType.Rook) Or pos.PieceBB(side, PieceType.Queen)
         Do While rqBB <> 0UL
             Dim src As Integer = Bitboard.PopLsb(rqBB)
             Dim attacks As ULong = Magic.GetRookAttacks(src, occupied) And empty
@@ -330,23 +329,23 @@ Public Module MoveGen
 
         ' Castling
         Dim cr As Integer = pos.CastlingRights
-        Dim rooksOwn As ULong = pos.PieceBB(side, CInt(PieceType.Rook))
-        If side = CInt(Color.White) Then
-            If (cr And 1) <> 0 AndAlso (rooksOwn And Bitboard.Bit(7)) <> 0UL AndAlso (occupied And (Bitboard.Bit(5) Or Bitboard.Bit(6))) = 0UL AndAlso
-               Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(5, 1) AndAlso Not pos.IsSquareAttacked(6, 1) Then
+        Dim rooksOwn As ULong = pos.PieceBB(side, PieceType.Rook)
+        If side = Color.White Then
+            If (cr And Castling.WhiteKing) <> 0 AndAlso (rooksOwn And Bitboard.Bit(7)) <> 0UL AndAlso (occupied And (Bitboard.Bit(5) Or Bitboard.Bit(6))) = 0UL AndAlso
+               Not pos.IsSquareAttacked(4, Color.Black) AndAlso Not pos.IsSquareAttacked(5, Color.Black) AndAlso Not pos.IsSquareAttacked(6, Color.Black) Then
                 moves(n) = New Move(4, 6, MoveFlags.KingCastle) : n += 1
             End If
-            If (cr And 2) <> 0 AndAlso (rooksOwn And Bitboard.Bit(0)) <> 0UL AndAlso (occupied And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) = 0UL AndAlso
-               Not pos.IsSquareAttacked(4, 1) AndAlso Not pos.IsSquareAttacked(3, 1) AndAlso Not pos.IsSquareAttacked(2, 1) Then
+            If (cr And Castling.WhiteQueen) <> 0 AndAlso (rooksOwn And Bitboard.Bit(0)) <> 0UL AndAlso (occupied And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) = 0UL AndAlso
+               Not pos.IsSquareAttacked(4, Color.Black) AndAlso Not pos.IsSquareAttacked(3, Color.Black) AndAlso Not pos.IsSquareAttacked(2, Color.Black) Then
                 moves(n) = New Move(4, 2, MoveFlags.QueenCastle) : n += 1
             End If
         Else
-            If (cr And 4) <> 0 AndAlso (rooksOwn And Bitboard.Bit(63)) <> 0UL AndAlso (occupied And (Bitboard.Bit(61) Or Bitboard.Bit(62))) = 0UL AndAlso
-               Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(61, 0) AndAlso Not pos.IsSquareAttacked(62, 0) Then
+            If (cr And Castling.BlackKing) <> 0 AndAlso (rooksOwn And Bitboard.Bit(63)) <> 0UL AndAlso (occupied And (Bitboard.Bit(61) Or Bitboard.Bit(62))) = 0UL AndAlso
+               Not pos.IsSquareAttacked(60, Color.White) AndAlso Not pos.IsSquareAttacked(61, Color.White) AndAlso Not pos.IsSquareAttacked(62, Color.White) Then
                 moves(n) = New Move(60, 62, MoveFlags.KingCastle) : n += 1
             End If
-            If (cr And 8) <> 0 AndAlso (rooksOwn And Bitboard.Bit(56)) <> 0UL AndAlso (occupied And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) = 0UL AndAlso
-               Not pos.IsSquareAttacked(60, 0) AndAlso Not pos.IsSquareAttacked(59, 0) AndAlso Not pos.IsSquareAttacked(58, 0) Then
+            If (cr And Castling.BlackQueen) <> 0 AndAlso (rooksOwn And Bitboard.Bit(56)) <> 0UL AndAlso (occupied And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) = 0UL AndAlso
+               Not pos.IsSquareAttacked(60, Color.White) AndAlso Not pos.IsSquareAttacked(59, Color.White) AndAlso Not pos.IsSquareAttacked(58, Color.White) Then
                 moves(n) = New Move(60, 58, MoveFlags.QueenCastle) : n += 1
             End If
         End If
@@ -377,7 +376,7 @@ Public Module MoveGen
         Dim flag As Integer = m.Flag
 
         ' Promotions
-        If flag >= CInt(MoveFlags.KnightPromo) Then
+        If flag >= MoveFlags.KnightPromo Then
             Dim promoVal As Integer = PieceValues.Value(m.PromotionType)
             If m.IsCapture Then
                 Dim victimType As PieceType = PieceCodes.PieceTypeOf(pos.Mailbox(m.ToSq))
@@ -390,16 +389,16 @@ Public Module MoveGen
         End If
 
         ' Captures (MVV-LVA)
-        If flag = CInt(MoveFlags.Capture) OrElse flag = CInt(MoveFlags.EnPassant) Then
+        If flag = MoveFlags.Capture OrElse flag = MoveFlags.EnPassant Then
             ' The en passant target square is empty, so the victim cannot be read from the mailbox
             ' and is fixed as a pawn.
-            Dim victimType As PieceType = If(flag = CInt(MoveFlags.EnPassant), PieceType.Pawn, PieceCodes.PieceTypeOf(pos.Mailbox(m.ToSq)))
+            Dim victimType As PieceType = If(flag = MoveFlags.EnPassant, PieceType.Pawn, PieceCodes.PieceTypeOf(pos.Mailbox(m.ToSq)))
             Dim attackerType As PieceType = PieceCodes.PieceTypeOf(pos.Mailbox(m.FromSq))
             Dim capHist As Integer = CaptureHistoryScore(
                 captureHistory,
-                CInt(victimType),
+                victimType,
                 m.ToSq,
-                CInt(attackerType))
+                attackerType)
             ' A king counts as attacker value 0, so a king capture sorts above any other capture
             ' of the same victim.
             Dim attackerVal As Integer = If(attackerType = PieceType.King, 0, PieceValues.Value(attackerType))
@@ -419,7 +418,7 @@ Public Module MoveGen
         Dim pt As PieceType = PieceCodes.PieceTypeOf(pos.Mailbox(m.FromSq))
         Dim col As Integer = PieceCodes.ColorOf(pos.Mailbox(m.FromSq))
         ' History is indexed by colour, piece type and destination square.
-        Dim h As Integer = history(col, CInt(pt), m.ToSq)
+        Dim h As Integer = history(col, pt, m.ToSq)
 
         ' +continuation history: follow-up bonus for moving same piece to same square after prevMove
         If prevMove <> 0US Then
@@ -427,7 +426,7 @@ Public Module MoveGen
             ' The piece on prevMove's destination in the current position is the one that made
             ' that move. The table is indexed by SideToMove Xor 1, the side that played it.
             Dim prevPt As PieceType = PieceCodes.PieceTypeOf(pos.Mailbox(pm.ToSq))
-            h += continuation(pos.SideToMove Xor 1, CInt(prevPt), pm.ToSq, CInt(pt), m.ToSq)
+            h += continuation(pos.SideToMove Xor 1, prevPt, pm.ToSq, pt, m.ToSq)
         End If
 
         ' Follow-up history (prevMove2): bonus for historically good follow-ups after two plies
@@ -435,7 +434,7 @@ Public Module MoveGen
             Dim pm2 As New Move(prevMove2)
             ' The piece type is passed in, because the piece that played prevMove2 may have moved
             ' or been captured since. Indexed by SideToMove, which made the move two plies back.
-            h += followUp(pos.SideToMove, prevMove2Piece, pm2.ToSq, CInt(pt), m.ToSq)
+            h += followUp(pos.SideToMove, prevMove2Piece, pm2.ToSq, pt, m.ToSq)
         End If
 
         Return h
@@ -506,23 +505,22 @@ Public Module MoveGen
         If fromPiece = PieceCodes.Empty Then Return False
         Dim col As Integer = PieceCodes.ColorOf(fromPiece)
         If col <> pos.SideToMove Then Return False
-        Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(fromPiece))
-        Dim what_color As Integer = col
+        Dim pt As Integer = PieceCodes.PieceTypeOf(fromPiece)
         Dim opp As Integer = col Xor 1
 
         Select Case m.Flag
-            Case CInt(MoveFlags.Quiet), CInt(MoveFlags.DoublePawnPush)
+            Case MoveFlags.Quiet, MoveFlags.DoublePawnPush
                 If pos.Mailbox([to]) <> PieceCodes.Empty Then Return False
-                If pt = CInt(PieceType.Pawn) Then
-                    Dim fwd As Integer = If(what_color = CInt(Color.White), 8, -8)
-                    Dim prom As Integer = If(what_color = CInt(Color.White), 7, 0)
-                    If m.Flag = CInt(MoveFlags.Quiet) Then
+                If pt = PieceType.Pawn Then
+                    Dim fwd As Integer = If(col = Color.White, 8, -8)
+                    Dim prom As Integer = If(col = Color.White, 7, 0)
+                    If m.Flag = MoveFlags.Quiet Then
                         If [to] <> from + fwd Then Return False
                         ' A single push onto the last rank is rejected here, because it has to
                         ' carry a promotion flag.
                         Return Bitboard.RankOf([to]) <> prom
                     Else
-                        Dim dblRank As Integer = If(what_color = CInt(Color.White), 1, 6)
+                        Dim dblRank As Integer = If(col = Color.White, 1, 6)
                         If Bitboard.RankOf(from) <> dblRank Then Return False
                         If [to] <> from + 2 * fwd Then Return False
                         ' The target was already checked empty above; this also requires the
@@ -533,57 +531,57 @@ Public Module MoveGen
                     Return AttacksSquare(pos, pt, from, [to])
                 End If
 
-            Case CInt(MoveFlags.Capture)
+            Case MoveFlags.Capture
                 Dim target As Integer = pos.Mailbox([to])
                 If target = PieceCodes.Empty Then Return False
                 ' Only an opposing piece can be captured, so a capture flag onto an own piece
                 ' fails.
                 If PieceCodes.ColorOf(target) <> opp Then Return False
-                If pt = CInt(PieceType.Pawn) Then
-                    Return (Bitboard.PawnAttacks(what_color, from) And Bitboard.Bit([to])) <> 0UL
+                If pt = PieceType.Pawn Then
+                    Return (Bitboard.PawnAttacks(col, from) And Bitboard.Bit([to])) <> 0UL
                 Else
                     Return AttacksSquare(pos, pt, from, [to])
                 End If
 
-            Case CInt(MoveFlags.EnPassant)
-                If pt <> CInt(PieceType.Pawn) Then Return False
+            Case MoveFlags.EnPassant
+                If pt <> PieceType.Pawn Then Return False
                 If [to] <> pos.EnPassantSquare Then Return False
                 If pos.Mailbox([to]) <> PieceCodes.Empty Then Return False
-                Return (Bitboard.PawnAttacks(what_color, from) And Bitboard.Bit([to])) <> 0UL
+                Return (Bitboard.PawnAttacks(col, from) And Bitboard.Bit([to])) <> 0UL
 
-            Case CInt(MoveFlags.KingCastle), CInt(MoveFlags.QueenCastle)
-                If pt <> CInt(PieceType.King) Then Return False
-                If what_color = CInt(Color.White) Then
-                    If m.Flag = CInt(MoveFlags.KingCastle) Then
-                        If (pos.CastlingRights And 1) = 0 Then Return False
+            Case MoveFlags.KingCastle, MoveFlags.QueenCastle
+                If pt <> PieceType.King Then Return False
+                If col = Color.White Then
+                    If m.Flag = MoveFlags.KingCastle Then
+                        If (pos.CastlingRights And Castling.WhiteKing) = 0 Then Return False
                         If from <> 4 OrElse [to] <> 6 Then Return False
                         If (pos.AllPieces And (Bitboard.Bit(5) Or Bitboard.Bit(6))) <> 0UL Then Return False
-                        If pos.IsSquareAttacked(4, 1) Then Return False
-                        If pos.IsSquareAttacked(5, 1) Then Return False
-                        If pos.IsSquareAttacked(6, 1) Then Return False
+                        If pos.IsSquareAttacked(4, Color.Black) Then Return False
+                        If pos.IsSquareAttacked(5, Color.Black) Then Return False
+                        If pos.IsSquareAttacked(6, Color.Black) Then Return False
                     Else
-                        If (pos.CastlingRights And 2) = 0 Then Return False
+                        If (pos.CastlingRights And Castling.WhiteQueen) = 0 Then Return False
                         If from <> 4 OrElse [to] <> 2 Then Return False
                         If (pos.AllPieces And (Bitboard.Bit(1) Or Bitboard.Bit(2) Or Bitboard.Bit(3))) <> 0UL Then Return False
-                        If pos.IsSquareAttacked(4, 1) Then Return False
-                        If pos.IsSquareAttacked(3, 1) Then Return False
-                        If pos.IsSquareAttacked(2, 1) Then Return False
+                        If pos.IsSquareAttacked(4, Color.Black) Then Return False
+                        If pos.IsSquareAttacked(3, Color.Black) Then Return False
+                        If pos.IsSquareAttacked(2, Color.Black) Then Return False
                     End If
                 Else
-                    If m.Flag = CInt(MoveFlags.KingCastle) Then
-                        If (pos.CastlingRights And 4) = 0 Then Return False
+                    If m.Flag = MoveFlags.KingCastle Then
+                        If (pos.CastlingRights And Castling.BlackKing) = 0 Then Return False
                         If from <> 60 OrElse [to] <> 62 Then Return False
                         If (pos.AllPieces And (Bitboard.Bit(61) Or Bitboard.Bit(62))) <> 0UL Then Return False
-                        If pos.IsSquareAttacked(60, 0) Then Return False
-                        If pos.IsSquareAttacked(61, 0) Then Return False
-                        If pos.IsSquareAttacked(62, 0) Then Return False
+                        If pos.IsSquareAttacked(60, Color.White) Then Return False
+                        If pos.IsSquareAttacked(61, Color.White) Then Return False
+                        If pos.IsSquareAttacked(62, Color.White) Then Return False
                     Else
-                        If (pos.CastlingRights And 8) = 0 Then Return False
+                        If (pos.CastlingRights And Castling.BlackQueen) = 0 Then Return False
                         If from <> 60 OrElse [to] <> 58 Then Return False
                         If (pos.AllPieces And (Bitboard.Bit(57) Or Bitboard.Bit(58) Or Bitboard.Bit(59))) <> 0UL Then Return False
-                        If pos.IsSquareAttacked(60, 0) Then Return False
-                        If pos.IsSquareAttacked(59, 0) Then Return False
-                        If pos.IsSquareAttacked(58, 0) Then Return False
+                        If pos.IsSquareAttacked(60, Color.White) Then Return False
+                        If pos.IsSquareAttacked(59, Color.White) Then Return False
+                        If pos.IsSquareAttacked(58, Color.White) Then Return False
                     End If
                 End If
                 Return True
@@ -591,17 +589,17 @@ Public Module MoveGen
             ' Every remaining flag is a promotion, which must be made by a pawn landing on the
             ' last rank for its side.
             Case Else
-                If pt <> CInt(PieceType.Pawn) Then Return False
-                Dim promRank As Integer = If(what_color = CInt(Color.White), 7, 0)
+                If pt <> PieceType.Pawn Then Return False
+                Dim promRank As Integer = If(col = Color.White, 7, 0)
                 If Bitboard.RankOf([to]) <> promRank Then Return False
-                Dim fwd As Integer = If(what_color = CInt(Color.White), 8, -8)
+                Dim fwd As Integer = If(col = Color.White, 8, -8)
                 ' Flags at or above KnightPromoCapture are treated as capture-promotions,
                 ' those below as quiet promotions.
-                If m.Flag >= CInt(MoveFlags.KnightPromoCapture) Then
+                If m.Flag >= MoveFlags.KnightPromoCapture Then
                     Dim target As Integer = pos.Mailbox([to])
                     If target = PieceCodes.Empty Then Return False
                     If PieceCodes.ColorOf(target) <> opp Then Return False
-                    Return (Bitboard.PawnAttacks(what_color, from) And Bitboard.Bit([to])) <> 0UL
+                    Return (Bitboard.PawnAttacks(col, from) And Bitboard.Bit([to])) <> 0UL
                 Else
                     If [to] <> from + fwd Then Return False
                     Return pos.Mailbox([to]) = PieceCodes.Empty
@@ -616,15 +614,15 @@ Public Module MoveGen
     ''' </summary>
     Private Function AttacksSquare(pos As Position, pt As Integer, from As Integer, toSq As Integer) As Boolean
         Select Case pt
-            Case CInt(PieceType.Knight)
+            Case PieceType.Knight
                 Return (Bitboard.KnightAttacks(from) And Bitboard.Bit(toSq)) <> 0UL
-            Case CInt(PieceType.Bishop)
+            Case PieceType.Bishop
                 Return (Magic.GetBishopAttacks(from, pos.AllPieces) And Bitboard.Bit(toSq)) <> 0UL
-            Case CInt(PieceType.Rook)
+            Case PieceType.Rook
                 Return (Magic.GetRookAttacks(from, pos.AllPieces) And Bitboard.Bit(toSq)) <> 0UL
-            Case CInt(PieceType.Queen)
+            Case PieceType.Queen
                 Return ((Magic.GetBishopAttacks(from, pos.AllPieces) Or Magic.GetRookAttacks(from, pos.AllPieces)) And Bitboard.Bit(toSq)) <> 0UL
-            Case CInt(PieceType.King)
+            Case PieceType.King
                 Return (Bitboard.KingAttacks(from) And Bitboard.Bit(toSq)) <> 0UL
             Case Else
                 Return False
