@@ -325,7 +325,7 @@ Public Class Search
             prevToSq = pm.ToSq
             ' The piece now on the destination square is the one that made prevMove. SideToMove
             ' Xor 1 is the side that played it.
-            prevMovedPieceType = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(pm.ToSq)))
+            prevMovedPieceType = PieceCodes.PieceTypeOf(Pos.Mailbox(pm.ToSq))
             counterMoveHint = CounterMove(Pos.SideToMove Xor 1, prevMovedPieceType, prevToSq)
         End If
 
@@ -346,7 +346,7 @@ Public Class Search
             ' The evaluation is from White's side and is negated for Black. StaticEvals keeps
             ' NoStaticEval for nodes in check, and improving compares only with the entry two
             ' plies earlier, where the same side is to move.
-            staticEval = Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = 0, 1, -1)
+            staticEval = Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = Color.White, 1, -1)
         End If
         StaticEvals(ply) = staticEval
 
@@ -427,12 +427,12 @@ Public Class Search
         End If
 
         If isPv AndAlso ttMove = 0 AndAlso depth >= SearchParams.IidMinDepth AndAlso Not inCheck Then
-            Dim iidDepth As Integer = SearchParams.IidDepthDiv
-            If iidDepth < 2 Then iidDepth = 2
+            Dim iidDiv As Integer = SearchParams.IidDepthDiv
+            If iidDiv < 2 Then iidDiv = 2
             ' The result is discarded; the shallow search only fills the TT so the probe below can
             ' supply a move. The divisor is at least 2, so the shallow search uses at most half
             ' the depth.
-            Negamax(depth \ iidDepth, alpha, beta, ply, True, False, 0)
+            Negamax(depth \ iidDiv, alpha, beta, ply, True, False, 0)
             If StopRequested Then Return 0
             TT.Probe(Pos.Key, depth, ply, ttMove, ttScore, ttBound)
         End If
@@ -458,7 +458,7 @@ Public Class Search
                     If Not (pcMove.IsCapture OrElse (pcMove.IsPromotion AndAlso pcMove.PromotionType = PieceType.Queen)) Then Continue For
                     If Pos.CapturesKing(pcMove) Then Continue For
                     If SearchParams.ProbCutSeeEnabled AndAlso See.Evaluate(Pos, pcMove) < SearchParams.ProbCutSeeThreshold Then Continue For
-                    Dim pcPt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(pcMove.FromSq)))
+                    Dim pcPt As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(pcMove.FromSq))
                     Pos.MakeMove(pcMove)
                     ' The side that just moved is SideToMove Xor 1, so this rejects a move that
                     ' leaves its own king attacked. Only legal tries count toward ProbCutMaxTests.
@@ -479,7 +479,7 @@ Public Class Search
             End If
         End If
 
-        Dim ex As Integer = 0
+        Dim ttMoveExtension As Integer = 0
 
         ' The budget limits verification nodes to a share of this iteration's nodes. For example,
         ' with 20 percent and 1,000,000 nodes so far, verification may continue while it has used
@@ -514,14 +514,14 @@ Public Class Search
                     singularVerifyNodes += Nodes - preVerifyNodes
                     If StopRequested Then Return 0
                     If verifyScore < singularBeta Then
-                        ex = 1
+                        ttMoveExtension = 1
                         If Not isPv AndAlso SearchParams.SingularDoubleExtMinDepth > 0 AndAlso depth >= SearchParams.SingularDoubleExtMinDepth AndAlso ttScore - beta >= SearchParams.SingularDoubleExtMargin Then
-                            ex = 2
+                            ttMoveExtension = 2
                         End If
                         ' The cap applies to the total of singular extensions along the path, not
                         ' just this node. With a maximum of 3 and 2 already used, a double
                         ' extension becomes 1.
-                        If singularExtension + ex > SearchParams.SingularMaxExtensions Then ex = SearchParams.SingularMaxExtensions - singularExtension
+                        If singularExtension + ttMoveExtension > SearchParams.SingularMaxExtensions Then ttMoveExtension = SearchParams.SingularMaxExtensions - singularExtension
                     End If
                 End If
             End If
@@ -552,7 +552,7 @@ Public Class Search
                 (curMove.IsCapture OrElse curMove.IsPromotion) AndAlso
                 See.Evaluate(Pos, curMove) < -CInt(PieceValues.Value(PieceType.Pawn) * SearchParams.SeePrunePawns) * depth
 
-            Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(curMove.FromSq)))
+            Dim pt As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(curMove.FromSq))
             Pos.MakeMove(curMove)
             If Pos.InCheck(Pos.SideToMove Xor 1) Then
                 Pos.UnmakeMove(curMove)
@@ -633,9 +633,9 @@ Public Class Search
             End If
 
             Dim newSingularExtension As Integer = singularExtension
-            If ex > 0 AndAlso curMove.Value = ttMove Then
-                newDepth += ex
-                newSingularExtension = singularExtension + ex
+            If ttMoveExtension > 0 AndAlso curMove.Value = ttMove Then
+                newDepth += ttMoveExtension
+                newSingularExtension = singularExtension + ttMoveExtension
             End If
 
             If SearchParams.LmrEnabled AndAlso depth >= SearchParams.LmrMinDepth Then
@@ -783,7 +783,7 @@ Public Class Search
                         Killers(0, ply) = bestMoveValue
                     End If
 
-                    Dim ptBest As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(bestM.FromSq)))
+                    Dim ptBest As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(bestM.FromSq))
                     ' For example, depth 6 gives a bonus of 36, unless HistoryBonusCap is lower.
                     Dim histBonus As Integer = Math.Min(depth * depth, SearchParams.HistoryBonusCap)
 
@@ -804,7 +804,7 @@ Public Class Search
                     If qMoveVal = bestMoveValue Then Continue For
 
                     Dim quietM As New Move(qMoveVal)
-                    Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(quietM.FromSq)))
+                    Dim pt As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(quietM.FromSq))
 
                     Dim malusBonus As Integer = -Math.Min(depth * depth, SearchParams.HistoryBonusCap)
 
@@ -828,13 +828,13 @@ Public Class Search
                 If bestMoveValue <> 0 Then
                     Dim bestM As New Move(bestMoveValue)
                     If bestM.IsCapture AndAlso Not bestM.IsPromotion Then
-                        UpdateHist(CaptureHistory(CaptureVictimType(bestM), bestM.ToSq, CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(bestM.FromSq)))), chBonus)
+                        UpdateHist(CaptureHistory(CaptureVictimType(bestM), bestM.ToSq, PieceCodes.PieceTypeOf(Pos.Mailbox(bestM.FromSq))), chBonus)
                     End If
                 End If
                 For Each cv In capturesByPly(ply)
                     If cv <> bestMoveValue Then
                         Dim capM As New Move(cv)
-                        UpdateHist(CaptureHistory(CaptureVictimType(capM), capM.ToSq, CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(capM.FromSq)))), -chBonus)
+                        UpdateHist(CaptureHistory(CaptureVictimType(capM), capM.ToSq, PieceCodes.PieceTypeOf(Pos.Mailbox(capM.FromSq))), -chBonus)
                     End If
                 Next
             End If
@@ -861,7 +861,7 @@ Public Class Search
         If (Nodes And SearchParams.QsTimeCheckNodes) = 0 Then CheckTime()
         If StopRequested Then Return 0
         ' The cap at 126 keeps the ply + 1 writes below within the per-ply arrays.
-        If ply > 126 Then Return Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = 0, 1, -1)
+        If ply > 126 Then Return Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = Color.White, 1, -1)
         If ply > 0 AndAlso IsDraw() Then Return 0
 
         ' QS independent enable toggle. When disabled, skip TT probe/store entirely.
@@ -894,7 +894,7 @@ Public Class Search
             Dim counterMoveHint As UShort = 0
             If prevMove <> 0 Then
                 Dim pm As New Move(prevMove)
-                Dim prevPT As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(pm.ToSq)))
+                Dim prevPT As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(pm.ToSq))
                 counterMoveHint = CounterMove(Pos.SideToMove Xor 1, prevPT, pm.ToSq)
             End If
             Dim prevMove2 As UShort = 0
@@ -910,7 +910,7 @@ Public Class Search
                     Continue For
                 End If
 
-                Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(evasion.FromSq)))
+                Dim pt As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(evasion.FromSq))
                 Pos.MakeMove(evasion)
                 If Pos.InCheck(Pos.SideToMove Xor 1) Then
                     Pos.UnmakeMove(evasion)
@@ -949,13 +949,13 @@ Public Class Search
         ' ---- Lazy-eval shortcut (cheap non-cached eval + margin) ----
         If SearchParams.LazyEvalEnabled AndAlso Math.Abs(beta) < MateBound Then
             ' A lazy cutoff returns without a TT store.
-            Dim qsLazy As Integer = Evaluation.EvaluateLazy(Pos) * If(Pos.SideToMove = 0, 1, -1)
+            Dim qsLazy As Integer = Evaluation.EvaluateLazy(Pos) * If(Pos.SideToMove = Color.White, 1, -1)
             If qsLazy - SearchParams.LazyEvalMargin >= beta Then
                 Return qsLazy
             End If
         End If
 
-        bestScore = Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = 0, 1, -1)
+        bestScore = Evaluation.EvaluateCached(Pos) * If(Pos.SideToMove = Color.White, 1, -1)
         If bestScore >= beta Then
             ' The stand-pat cutoff is stored as a depth-0 lower bound.
             If qsTtEnabled Then TT.Store(Pos.Key, 0, bestScore, 0, TtFlags.LowerBound, ply)
@@ -969,7 +969,7 @@ Public Class Search
         Dim qsCounterMove As UShort = 0
         If qsPrevMove <> 0 Then
             Dim pm As New Move(qsPrevMove)
-            Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(pm.ToSq)))
+            Dim pt As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(pm.ToSq))
             qsCounterMove = CounterMove(Pos.SideToMove Xor 1, pt, pm.ToSq)
         End If
         Dim qsPrevMove2 As UShort = 0
@@ -1001,7 +1001,7 @@ Public Class Search
                 Continue While
             End If
 
-            Dim pt As Integer = CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(qsMove.FromSq)))
+            Dim pt As Integer = PieceCodes.PieceTypeOf(Pos.Mailbox(qsMove.FromSq))
             Pos.MakeMove(qsMove)
             If Pos.InCheck(Pos.SideToMove Xor 1) Then
                 Pos.UnmakeMove(qsMove)
@@ -1039,8 +1039,8 @@ Public Class Search
 
     Private Function CaptureVictimType(m As Move) As Integer
         ' En passant lands on an empty square, so the victim is taken to be a pawn.
-        If m.IsEnPassant Then Return CInt(PieceType.Pawn)
-        Return CInt(PieceCodes.PieceTypeOf(Pos.Mailbox(m.ToSq)))
+        If m.IsEnPassant Then Return PieceType.Pawn
+        Return PieceCodes.PieceTypeOf(Pos.Mailbox(m.ToSq))
     End Function
 
     Private Function InSingularVerify() As Boolean
@@ -1086,7 +1086,7 @@ Public Class Search
         Dim nps As Integer = 0
         Dim elapsed As Long = elapsedMs()
 
-        If elapsed > 0 Then nps = CInt(Math.Min(Int64.MaxValue, CLng(Nodes) * 1000L \ elapsed))
+        If elapsed > 0 Then nps = CInt(Math.Min(Int64.MaxValue, Nodes * 1000L \ elapsed))
 
         Dim sb As New System.Text.StringBuilder()
         sb.Append("info depth ").Append(depth)
