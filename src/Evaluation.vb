@@ -657,11 +657,11 @@ Public Module Evaluation
         End While
 
         ' --- Bishops ---
-        Dim dark As ULong = &H55AA55AA55AA55AAUL
-        ' Our own pawns are split into two sets by the constant square mask. The bishop
-        ' penalty below picks one set by the bishop's square parity.
-        Dim bishopsDark As ULong = myPawns And dark
-        Dim bishopsLight As ULong = myPawns And Not dark
+        Dim lightSquares As ULong = &H55AA55AA55AA55AAUL
+        ' Our own pawns are split into two sets by square colour. The bishop penalty below
+        ' picks one set by the bishop's square parity.
+        Dim pawnsOnLight As ULong = myPawns And lightSquares
+        Dim pawnsOnDark As ULong = myPawns And Not lightSquares
 
         idx = 0
         Dim bishopsBB As ULong = pos.PieceBB(c, BISHOP)
@@ -680,11 +680,11 @@ Public Module Evaluation
             End If
 
             ' When the bishop's parity ((rank + file) And 1) is 1, this counts our pawns in
-            ' bishopsDark, otherwise those in bishopsLight. The penalty is per pawn, so 3 such
+            ' pawnsOnLight, otherwise those in pawnsOnDark. The penalty is per pawn, so 3 such
             ' pawns cost 3 * BadBishopMg.
-            Dim enemyPawnsSameColor As Integer = If((((sq >> 3) + (sq And 7)) And 1) = 1, Bitboard.PopCount(bishopsDark), Bitboard.PopCount(bishopsLight))
-            mg -= enemyPawnsSameColor * BadBishopMg
-            eg -= enemyPawnsSameColor * BadBishopEg
+            Dim ownPawnsSameColor As Integer = If((((sq >> 3) + (sq And 7)) And 1) = 1, Bitboard.PopCount(pawnsOnLight), Bitboard.PopCount(pawnsOnDark))
+            mg -= ownPawnsSameColor * BadBishopMg
+            eg -= ownPawnsSameColor * BadBishopEg
 
 
             ' --- Trapped Bishop on a2/h2/a7/h7 ---
@@ -745,9 +745,9 @@ Public Module Evaluation
         Dim kingBackRank As Integer = If(c = WHITE, 0, 7)
         Dim isOnBackRank As Boolean = Bitboard.RankOf(ourKing) = kingBackRank
         Dim kingFile As Integer = Bitboard.FileOf(ourKing)
-        ' Despite its name, this is a rank mask: ranks 2 and 3 for White, ranks 6 and 7 for
-        ' Black. It limits the trapped-rook pawn test to pawns near home.
-        Dim centerFiles As ULong = If(c = WHITE, Bitboard.RankMask(1) Or Bitboard.RankMask(2), Bitboard.RankMask(5) Or Bitboard.RankMask(6))
+        ' Ranks 2 and 3 for White, ranks 6 and 7 for Black. This limits the trapped-rook pawn
+        ' test to pawns near home.
+        Dim homeRanks As ULong = If(c = WHITE, Bitboard.RankMask(1) Or Bitboard.RankMask(2), Bitboard.RankMask(5) Or Bitboard.RankMask(6))
         Dim linkedRooks As Integer = 0
         Dim rooks7 As Boolean = False
 
@@ -765,7 +765,7 @@ Public Module Evaluation
             Dim rf As Integer = Bitboard.FileOf(sq)
             Dim rr As Integer = Bitboard.RankOf(sq)
             ' These are our pawns on the rook's file that sit on those two home ranks.
-            Dim myPawnsOnFile As ULong = myPawns And Bitboard.FileMask(rf) And centerFiles
+            Dim myPawnsOnFile As ULong = myPawns And Bitboard.FileMask(rf) And homeRanks
 
             ' Trapped Rook on the king's back rank
             If rr = kingBackRank Then
@@ -890,19 +890,19 @@ Public Module Evaluation
         Dim enemyKsq As Integer = pos(o)
 
         ' Enemy half of the board without the edge files
-        Dim centerFiles As ULong =
+        Dim enemyHalf As ULong =
             If(c = WHITE,
                Bitboard.RankMask(4) Or Bitboard.RankMask(5) Or Bitboard.RankMask(6),
-               Bitboard.RankMask(1) Or Bitboard.RankMask(2) Or Bitboard.RankMask(3)) And 9114861777597660798UL
+               Bitboard.RankMask(1) Or Bitboard.RankMask(2) Or Bitboard.RankMask(3)) And Not (Bitboard.FileA Or Bitboard.FileH)
 
         ' Weak squares
         Dim covered As ULong = PawnAtkBB(c) Or KnightAtkBB(c) Or BishopAtkBB(c) Or RookAtkBB(c) Or QueenAtkBB(c)
         ' A square in the zone is weak when no enemy pawn stands on its PawnDefendable
         ' squares, so no enemy pawn can ever advance to guard it.
         Dim weak As ULong = 0UL
-        Dim tmpCenter As ULong = centerFiles
-        While tmpCenter <> 0UL
-            Dim s As Integer = Bitboard.PopLsb(tmpCenter)
+        Dim tmpHalf As ULong = enemyHalf
+        While tmpHalf <> 0UL
+            Dim s As Integer = Bitboard.PopLsb(tmpHalf)
             ' Example for White: e5 (square 36) looks up Black's entry, which holds the d and
             ' f files on ranks 6 to 8. If no Black pawn is there, e5 is weak.
             If (oppPawns And PawnDefendable((o << 6) Or s)) = 0UL Then
@@ -983,8 +983,8 @@ Public Module Evaluation
         mg -= KingSafetyTable(attackUnitWeight)
 
         ' Pawn shelter, also for the castled positions still available
-        Dim kingFlFile As Integer = Bitboard.FileOf(ksq)
-        Dim kingFlRank As Integer = Bitboard.RankOf(ksq)
+        Dim kingFile As Integer = Bitboard.FileOf(ksq)
+        Dim kingRank As Integer = Bitboard.RankOf(ksq)
         Dim kingStartSq As Integer = If(c = WHITE, 4, 60)
         Dim kingSide As Castling = If(c = WHITE, Castling.WhiteKing, Castling.BlackKing)
         Dim queenSide As Castling = If(c = WHITE, Castling.WhiteQueen, Castling.BlackQueen)
@@ -1001,10 +1001,10 @@ Public Module Evaluation
         mg += shelter
 
         ' King on a file without own pawns in front of it
-        Dim kingFileMask As ULong = Bitboard.FileMask(kingFlFile)
+        Dim kingFileMask As ULong = Bitboard.FileMask(kingFile)
         ' aheadMask holds the ranks in front of the king from its own side: higher ranks for
         ' White, lower for Black.
-        Dim aheadMask As ULong = If(c = WHITE, Bitboard.RanksAbove(kingFlRank), Bitboard.RanksBelow(kingFlRank))
+        Dim aheadMask As ULong = If(c = WHITE, Bitboard.RanksAbove(kingRank), Bitboard.RanksBelow(kingRank))
         ' With no own pawn ahead on the king's file, the penalty is the semi-open one if an
         ' enemy pawn is there, otherwise the open-file one.
         If (myPawns And kingFileMask And aheadMask) = 0UL Then
@@ -1045,7 +1045,7 @@ Public Module Evaluation
         End While
 
         ' Pawn storm against a king on a wing
-        If kingFlFile <= 2 OrElse kingFlFile >= 5 Then
+        If kingFile <= 2 OrElse kingFile >= 5 Then
             ' pushDir is one step in the storming enemy pawn's direction of travel, toward our
             ' king.
             Dim pushDir As Integer = If(c = WHITE, -8, 8)
@@ -1053,14 +1053,14 @@ Public Module Evaluation
             ' Storm pawns are looked for on the king's file and on the files next to it,
             ' skipping files off the board.
             For df As Integer = -1 To 1
-                Dim f As Integer = kingFlFile + df
+                Dim f As Integer = kingFile + df
                 If f >= 0 AndAlso f <= 7 Then
                     Dim stormPawns As ULong = oppPawns And Bitboard.FileMask(f)
                     While stormPawns <> 0UL
                         Dim sq As Integer = Bitboard.PopLsb(stormPawns)
                         ' dist is the rank gap from our king to the enemy pawn, measured
                         ' toward the enemy side. Only pawns 2 to 4 ranks away count.
-                        Dim dist As Integer = If(c = WHITE, Bitboard.RankOf(sq) - kingFlRank, kingFlRank - Bitboard.RankOf(sq))
+                        Dim dist As Integer = If(c = WHITE, Bitboard.RankOf(sq) - kingRank, kingRank - Bitboard.RankOf(sq))
                         If dist >= 2 AndAlso dist <= 4 Then
                             ' The pawn counts as blocked when any piece stands on its next
                             ' square.
@@ -1077,7 +1077,7 @@ Public Module Evaluation
             If storm <> 0 Then
                 Dim enemyKingFile As Integer = Bitboard.FileOf(enemyKsq)
                 ' Opposite-side castling doubles the storm
-                If (kingFlFile >= 5 AndAlso enemyKingFile <= 2) OrElse (kingFlFile <= 2 AndAlso enemyKingFile >= 5) Then
+                If (kingFile >= 5 AndAlso enemyKingFile <= 2) OrElse (kingFile <= 2 AndAlso enemyKingFile >= 5) Then
                     ' The storm total is doubled when the two kings are on opposite wings, one
                     ' on files a to c and the other on files f to h.
                     storm *= 2
@@ -1146,15 +1146,14 @@ Public Module Evaluation
             eg -= PawnIslandsEg * (islands - 1)
         End If
 
-        ' Despite its name, this is the offset of the square directly in front of our pawn: +8
-        ' for White, -8 for Black.
-        Dim backward As Integer = If(c = WHITE, 8, -8)
+        ' The offset of the square directly in front of our pawn: +8 for White, -8 for Black.
+        Dim forward As Integer = If(c = WHITE, 8, -8)
         Dim tmp As ULong = myPawns
         While tmp <> 0UL
             Dim sq As Integer = Bitboard.PopLsb(tmp)
             Dim file As Integer = Bitboard.FileOf(sq)
             Dim rank As Integer = Bitboard.RankOf(sq)
-            Dim advanceSq As Integer = sq + backward
+            Dim advanceSq As Integer = sq + forward
 
             ' Doubled pawn
             If Bitboard.PopCount(myPawns And Bitboard.FileMask(file)) > 1 Then
@@ -1294,35 +1293,35 @@ Public Module Evaluation
         Dim ourRooks As ULong = pos.PieceBB(c, ROOK)
         Dim queens As ULong = pos.PieceBB(c, QUEEN)
         ' With no knights, bishops, rooks or queens of our own, every threat term is zero.
-        Dim allPieces As ULong = minors Or ourRooks Or queens
-        If allPieces = 0UL Then
+        Dim ourPieces As ULong = minors Or ourRooks Or queens
+        If ourPieces = 0UL Then
             mgScore = 0
             egScore = 0
             Return 0
         End If
 
         Dim enemyPawnAtks As ULong = PawnAtkBB(o)
-        ' addAtks is every square the opponent attacks, the enemy king's neighbours included.
-        Dim addAtks As ULong = enemyPawnAtks Or KnightAtkBB(o) Or BishopAtkBB(o) Or RookAtkBB(o) Or QueenAtkBB(o) Or Bitboard.KingAttacks(enemySq)
+        ' enemyAtks is every square the opponent attacks, the enemy king's neighbours included.
+        Dim enemyAtks As ULong = enemyPawnAtks Or KnightAtkBB(o) Or BishopAtkBB(o) Or RookAtkBB(o) Or QueenAtkBB(o) Or Bitboard.KingAttacks(enemySq)
 
         ' Quick exit threat evaluation: only if there are potential threats
-        If (allPieces And addAtks) = 0UL Then
+        If (ourPieces And enemyAtks) = 0UL Then
             ' The early exit needs all of these to hold: none of our pieces is attacked, none
             ' of our piece attacks reaches a checking square of the enemy king, and no minor,
             ' rook or queen of ours is within distance 3 of it. In that case every term below
             ' is zero.
-            Dim ourAtks As ULong = Magic.GetBishopAttacks(enemySq, occAll)
-            Dim rayAtks As ULong = Magic.GetRookAttacks(enemySq, occAll)
+            Dim bishopRays As ULong = Magic.GetBishopAttacks(enemySq, occAll)
+            Dim rookRays As ULong = Magic.GetRookAttacks(enemySq, occAll)
             ' The ray sets from the enemy king give the checking squares for each piece type;
             ' an empty overlap means no checking square is reachable.
             If (KnightAtkBB(c) And Bitboard.KnightAttacks(enemySq)) = 0UL AndAlso
-               (BishopAtkBB(c) And ourAtks) = 0UL AndAlso
-               (RookAtkBB(c) And rayAtks) = 0UL AndAlso
-               (QueenAtkBB(c) And (ourAtks Or rayAtks)) = 0UL Then
+               (BishopAtkBB(c) And bishopRays) = 0UL AndAlso
+               (RookAtkBB(c) And rookRays) = 0UL AndAlso
+               (QueenAtkBB(c) And (bishopRays Or rookRays)) = 0UL Then
 
                 ' Only proceed if a minor, rook or queen is near the enemy king
                 Dim foundCandidate As Boolean = False
-                Dim candidatePieces As ULong = allPieces
+                Dim candidatePieces As ULong = ourPieces
                 While candidatePieces <> 0UL
                     Dim sq As Integer = Bitboard.PopLsb(candidatePieces)
                     ' One such piece within Chebyshev distance 3 of the enemy king is enough to run
@@ -1362,7 +1361,7 @@ Public Module Evaluation
         totalEg -= Bitboard.PopCount(queens And enemyRookAtks) * ThreatByRookQueenEg
 
         ' Hanging pieces: attacked and not defended
-        Dim attackedPieces As ULong = pos.PiecesBB(c) And Not pos.PieceBB(c, PAWN) And Not pos.PieceBB(c, KING) And addAtks
+        Dim attackedPieces As ULong = pos.PiecesBB(c) And Not pos.PieceBB(c, PAWN) And Not pos.PieceBB(c, KING) And enemyAtks
 
         ' Candidates are our non-pawn, non-king pieces standing on any square the opponent
         ' attacks.
@@ -1491,22 +1490,22 @@ Public Module Evaluation
 
             If c = WHITE Then
                 ' White: nearest pawn not below the king's rank
-                Dim belowKing As ULong = filePawns And Not Bitboard.RanksBelow(kr)
+                Dim notBelowKing As ULong = filePawns And Not Bitboard.RanksBelow(kr)
                 ' For White these are the pawns on the king's rank or above it, and the lowest
                 ' of them is the nearest.
-                If belowKing <> 0UL Then
+                If notBelowKing <> 0UL Then
                     ' Example: a king on g1 with pawns on f2, g3 and h2 gives distances 1, 2
                     ' and 1, so the result is ShelterMg(1,1) + ShelterMg(0,2) +
                     ' ShelterMg(1,1).
-                    shelterRank = Bitboard.RankOf(Bitboard.LsbIndex(belowKing)) - kr
+                    shelterRank = Bitboard.RankOf(Bitboard.LsbIndex(notBelowKing)) - kr
                 End If
             Else
                 ' Black: nearest pawn not above the king's rank
-                Dim aboveKing As ULong = filePawns And Not Bitboard.RanksAbove(kr)
-                If aboveKing <> 0UL Then
+                Dim notAboveKing As ULong = filePawns And Not Bitboard.RanksAbove(kr)
+                If notAboveKing <> 0UL Then
                     ' 63 - LeadingZeroCount gives the highest set bit, which is Black's
                     ' nearest pawn on the king's rank or below it.
-                    shelterRank = kr - Bitboard.RankOf(63 - System.Numerics.BitOperations.LeadingZeroCount(aboveKing))
+                    shelterRank = kr - Bitboard.RankOf(63 - System.Numerics.BitOperations.LeadingZeroCount(notAboveKing))
                 End If
             End If
 
