@@ -30,13 +30,13 @@ Public Module Endgame
         '  color as the "our" side, so negate at the strong==black return.
 
         '  KPK heuristic endgame detector
-        Dim kingsOnly As ULong = pos.PieceBB(0, 1) Or pos.PieceBB(0, 2) _
+        Dim nonPawnPieces As ULong = pos.PieceBB(0, 1) Or pos.PieceBB(0, 2) _
                          Or pos.PieceBB(0, 3) Or pos.PieceBB(0, 4) _
                          Or pos.PieceBB(1, 1) Or pos.PieceBB(1, 2) _
                          Or pos.PieceBB(1, 3) Or pos.PieceBB(1, 4)
         ' This is the union of all knights, bishops, rooks and queens of both sides. Zero
         ' means only kings and pawns remain on the board.
-        If kingsOnly = 0UL Then
+        If nonPawnPieces = 0UL Then
             Dim whitePawns As ULong = pos.PieceBB(0, 0)
             Dim blackPawns As ULong = pos.PieceBB(1, 0)
 
@@ -70,17 +70,16 @@ Public Module Endgame
     Private Function KpkProgress(ByVal pos As Position, ByVal strong As Integer) As Integer
         ' pawnSq is the strong side's lowest pawn square, which is its only pawn in this case.
         Dim pawnSq As Integer = BitOperations.TrailingZeroCount(pos.PieceBB(strong, 0))
-        Dim weakKing As Integer = pos.KingSquare(strong)
+        Dim strongKing As Integer = pos.KingSquare(strong)
 
         ' ourRank counts how far the pawn has advanced from its start rank: 0 on its second
         ' rank and 5 on its seventh. For example, a white pawn on e6 (rank index 5) gives 4.
         Dim ourRank As Integer = If(strong = 0, Bitboard.RankOf(pawnSq) - 1, 6 - Bitboard.RankOf(pawnSq))
 
-        ' kingDist is the Chebyshev distance from the pawn to the square returned by
-        ' pos.KingSquare(strong).
+        ' kingDist is the Chebyshev distance from the pawn to the strong side's king.
         Dim kingDist As Integer = Math.Max( _
-            CInt(Math.Abs(Bitboard.FileOf(pawnSq) - Bitboard.FileOf(weakKing))), _
-            CInt(Math.Abs(Bitboard.RankOf(pawnSq) - Bitboard.RankOf(weakKing))))
+            CInt(Math.Abs(Bitboard.FileOf(pawnSq) - Bitboard.FileOf(strongKing))), _
+            CInt(Math.Abs(Bitboard.RankOf(pawnSq) - Bitboard.RankOf(strongKing))))
 
         ' For example, a white pawn on e6 with that king two squares away gives 4 * 8 + (7 −
         ' 2) * 2 = 42.
@@ -173,9 +172,9 @@ Public Module Endgame
         ' A negative king square yields no bonus.
         If weakKing < 0 OrElse strongKing < 0 Then Return 0
 
-        ' Despite its name, centerDist holds the weak king's distance to the nearest edge,
-        ' from 0 to 3, so (3 − centerDist) grows toward the rim.
-        Dim centerDist As Integer = Math.Min( _
+        ' edgeDist holds the weak king's distance to the nearest edge, from 0 to 3, so
+        ' (3 − edgeDist) grows toward the rim.
+        Dim edgeDist As Integer = Math.Min( _
             Math.Min(Bitboard.FileOf(weakKing), 7 - Bitboard.FileOf(weakKing)), _
             Math.Min(Bitboard.RankOf(weakKing), 7 - Bitboard.RankOf(weakKing)))
 
@@ -185,7 +184,7 @@ Public Module Endgame
 
         ' For example, a weak king on a1 (edge distance 0) with the strong king on c3
         ' (distance 2) gives 3 * 25 + 5 * 20 = 175.
-        Dim bonus As Integer = (3 - centerDist) * MopUpEdgeBonus + (7 - kingDist) * MopUpKingProximity
+        Dim bonus As Integer = (3 - edgeDist) * MopUpEdgeBonus + (7 - kingDist) * MopUpKingProximity
 
         '  KBN: also drive the weak king toward a corner of the bishop's colour.
         If IsBishopKnightEndgame(pos, strong) Then bonus += KbnkCornerBonus(pos, strong, weakKing)

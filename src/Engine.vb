@@ -674,8 +674,8 @@ Public Class Engine
     Private Shared Function FirstLegalMove(pos As Position) As UShort
         ' The buffer holds 256 moves.
         Dim ml(255) As Move
-        Dim end_ml As Integer = MoveGen.GenerateMoves(pos, ml, False)
-        For i = 0 To end_ml - 1
+        Dim moveCount As Integer = MoveGen.GenerateMoves(pos, ml, False)
+        For i = 0 To moveCount - 1
             If pos.MoveIsLegal(ml(i)) Then Return ml(i).Value
         Next
         Return 0
@@ -687,8 +687,8 @@ Public Class Engine
         ' This path has no claim or epoch check because it runs with no worker active.
         If bm = 0 Then
             Dim ml(255) As Move
-            Dim end_ml As Integer = MoveGen.GenerateMoves(Pos, ml, False)
-            For i = 0 To end_ml - 1
+            Dim moveCount As Integer = MoveGen.GenerateMoves(Pos, ml, False)
+            For i = 0 To moveCount - 1
                 If Pos.MoveIsLegal(ml(i)) Then
                     bm = ml(i).Value
                     Exit For

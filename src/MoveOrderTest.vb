@@ -154,17 +154,17 @@ Public Module MoveOrderTest
         ' (4) the promoted piece is added unscaled, so the spread across
         '     promoted pieces equals their material delta, quiet or capturing,
         '     at every victim square.
-        Dim evenSeparation = False
+        Dim unevenSeparation = False
         For j = 0 To promoTypes.Length - 2
             Dim delta = PieceValues.Value(promoTypes(j)) - PieceValues.Value(promoTypes(j + 1))
-            If quietScore(j) - quietScore(j + 1) <> delta Then evenSeparation = True
+            If quietScore(j) - quietScore(j + 1) <> delta Then unevenSeparation = True
             For i = 0 To victims.Length - 1
-                If capScore(i, j) - capScore(i, j + 1) <> delta Then evenSeparation = True
+                If capScore(i, j) - capScore(i, j + 1) <> delta Then unevenSeparation = True
             Next
         Next
         ' Only the first pair's delta is printed, though every adjacent pair is compared.
         Dim expectedDelta = PieceValues.Value(promoTypes(0)) - PieceValues.Value(promoTypes(1))
-        Check(Not evenSeparation,
+        Check(Not unevenSeparation,
             "the promoted piece is added unscaled (delta of two promoted pieces = material delta: " &
             expectedDelta.ToString() & ")")
 
@@ -175,17 +175,17 @@ Public Module MoveOrderTest
             For k = i + 1 To victims.Length - 1
                 ' Index promoTypes.Length - 1 is the lowest-valued promoted piece and index 0 the
                 ' highest.
-                Dim bestPricier = capScore(i, promoTypes.Length - 1)
-                Dim worstCheaper = capScore(k, 0)
+                Dim worstPricier = capScore(i, promoTypes.Length - 1)
+                Dim bestCheaper = capScore(k, 0)
                 ' This is written with WriteLine rather than Check, so it changes neither
                 ' CheckCount nor FailureCount.
-                If bestPricier < worstCheaper Then
+                If worstPricier < bestCheaper Then
                     WriteLine("  INFO  victim key not dominant between " & VictimName(pos, victims(i)) &
                         " and " & VictimName(pos, victims(k)) & ": capturing the " &
                         VictimName(pos, victims(i)) & " with a " & promoTypes(promoTypes.Length - 1).ToString().ToLowerInvariant() &
-                        " promotion (" & bestPricier.ToString() & ") scores below capturing the " &
+                        " promotion (" & worstPricier.ToString() & ") scores below capturing the " &
                         VictimName(pos, victims(k)) & " with a " & promoTypes(0).ToString().ToLowerInvariant() &
-                        " promotion (" & worstCheaper.ToString() & ")")
+                        " promotion (" & bestCheaper.ToString() & ")")
                 End If
             Next
         Next

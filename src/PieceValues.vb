@@ -8,14 +8,14 @@ Public Module PieceValues
     ''' </summary>
     Public Function Value(pt As PieceType) As Integer
         ' Only the middlegame table is read.
-        Select Case CInt(pt)
-            Case 0 : Return TunedValues.MaterialMg(0)  ' pawn
-            Case 1 : Return TunedValues.MaterialMg(1)  ' knight
-            Case 2 : Return TunedValues.MaterialMg(2)  ' bishop
-            Case 3 : Return TunedValues.MaterialMg(3)  ' rook
-            Case 4 : Return TunedValues.MaterialMg(4)  ' queen
+        Select Case pt
+            Case PieceType.Pawn : Return TunedValues.MaterialMg(PieceType.Pawn)
+            Case PieceType.Knight : Return TunedValues.MaterialMg(PieceType.Knight)
+            Case PieceType.Bishop : Return TunedValues.MaterialMg(PieceType.Bishop)
+            Case PieceType.Rook : Return TunedValues.MaterialMg(PieceType.Rook)
+            Case PieceType.Queen : Return TunedValues.MaterialMg(PieceType.Queen)
         End Select
-        ' Any type outside 0-4, king included, gets this fixed value.
+        ' Any other type, king included, gets this fixed value.
         Return 20000 ' king
     End Function
 

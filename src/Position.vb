@@ -3,8 +3,6 @@ Imports System.Runtime.CompilerServices
 Imports System.Text
 
 ''' <summary>
-''' Position — V2 FullPosition.
-'''
 ''' Hybrid layout: flat Mailbox[64] as source of truth for piece-on-square
 ''' queries (extremely fast, no shift/mask), plus bitboards for attack and
 ''' piece-set operations that benefit from bit-parallelism.
@@ -33,7 +31,7 @@ Public Class Position
     ' ─── Game state ─────────────────────────────────────────────────────────
     Public SideToMove As Integer
     ''' <summary>
-    ''' Bitmask of CastlingRight flags. The whole mask indexes a single Zobrist key, so any change
+    ''' Bitmask of Castling flags. The whole mask indexes a single Zobrist key, so any change
     ''' must hash the old mask out and the new one in.
     ''' </summary>
     Public CastlingRights As Integer
@@ -201,7 +199,7 @@ Public Class Position
         If v.Length = 0 Then Return False
         Dim rows = v(0).Split("/"c)
         If rows.Length <> 8 Then Return False
-        Dim kCount = 0, kkCount = 0, rowIndex = 0
+        Dim whiteKings = 0, blackKings = 0, rowIndex = 0
         For Each row In rows
             Dim c As Integer = 0
             For Each ch As Char In row
@@ -211,8 +209,8 @@ Public Class Position
                     c += Asc(ch) - Asc("0"c)
                 ElseIf CharToPiece(ch) <> PieceCodes.Empty Then
                     c += 1
-                    If ch = "K"c Then kCount += 1
-                    If ch = "k"c Then kkCount += 1
+                    If ch = "K"c Then whiteKings += 1
+                    If ch = "k"c Then blackKings += 1
                     ' rowIndex 0 is the first row in the text and 7 the last. Both are back ranks,
                     ' where a pawn cannot stand.
                     If (ch = "P"c OrElse ch = "p"c) AndAlso (rowIndex = 0 OrElse rowIndex = 7) Then Return False
@@ -223,7 +221,7 @@ Public Class Position
             If c <> 8 Then Return False
             rowIndex += 1
         Next
-        Return kCount = 1 AndAlso kkCount = 1
+        Return whiteKings = 1 AndAlso blackKings = 1
     End Function
 
     ' ─── SetFen ─────────────────────────────────────────────────────────────
@@ -282,15 +280,15 @@ Public Class Position
     Private Sub SanitizeCastlingRights()
         ' Each right survives only if the king is on its home square (4 or 60) and the rook on the
         ' matching corner (7, 0, 63 or 56). The stated rights are ANDed with that mask.
-        Dim whiteKingSquare = Mailbox(4) = PieceCodes.Make(Color.White, PieceType.King)
-        Dim blackKingSquare = Mailbox(60) = PieceCodes.Make(Color.Black, PieceType.King)
+        Dim whiteKingHome = Mailbox(4) = PieceCodes.Make(Color.White, PieceType.King)
+        Dim blackKingHome = Mailbox(60) = PieceCodes.Make(Color.Black, PieceType.King)
         Dim whiteRook = PieceCodes.Make(Color.White, PieceType.Rook)
         Dim blackRook = PieceCodes.Make(Color.Black, PieceType.Rook)
         Dim valid = 0
-        If whiteKingSquare AndAlso Mailbox(7) = whiteRook Then valid = valid Or Castling.WhiteKing
-        If whiteKingSquare AndAlso Mailbox(0) = whiteRook Then valid = valid Or Castling.WhiteQueen
-        If blackKingSquare AndAlso Mailbox(63) = blackRook Then valid = valid Or Castling.BlackKing
-        If blackKingSquare AndAlso Mailbox(56) = blackRook Then valid = valid Or Castling.BlackQueen
+        If whiteKingHome AndAlso Mailbox(7) = whiteRook Then valid = valid Or Castling.WhiteKing
+        If whiteKingHome AndAlso Mailbox(0) = whiteRook Then valid = valid Or Castling.WhiteQueen
+        If blackKingHome AndAlso Mailbox(63) = blackRook Then valid = valid Or Castling.BlackKing
+        If blackKingHome AndAlso Mailbox(56) = blackRook Then valid = valid Or Castling.BlackQueen
         CastlingRights = CastlingRights And valid
     End Sub
 

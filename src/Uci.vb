@@ -17,19 +17,19 @@ Public Module Uci
     End Function
 
     Public Function MoveToUci(m As Move) As String
-        Dim sb As String = SquareToName(m.FromSq) & SquareToName(m.ToSq)
+        Dim text As String = SquareToName(m.FromSq) & SquareToName(m.ToSq)
 
         ' Promotion suffixes are written in lowercase.
         If m.IsPromotion Then
             Select Case m.PromotionType
-                Case PieceType.Knight : sb &= "n"
-                Case PieceType.Bishop : sb &= "b"
-                Case PieceType.Rook : sb &= "r"
-                Case Else : sb &= "q"
+                Case PieceType.Knight : text &= "n"
+                Case PieceType.Bishop : text &= "b"
+                Case PieceType.Rook : text &= "r"
+                Case Else : text &= "q"
             End Select
         End If
 
-        Return sb
+        Return text
     End Function
 
     ''' <summary>
