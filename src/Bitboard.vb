@@ -156,7 +156,7 @@ Public Module Bitboard
         ' which leaves the upper four ranks. The guard returns 0 for r >= 7, since nothing
         ' lies above the top rank.
         If r >= 7 Then Return 0UL
-        Return CType(ULong.MaxValue << ((r + 1) << 3), ULong)
+        Return ULong.MaxValue << ((r + 1) << 3)
     End Function
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>

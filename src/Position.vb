@@ -599,7 +599,7 @@ Public Class Position
         u.CapturedCode = PieceCodes.Empty : u.EnPassantSquare = EnPassantSquare : u.CastlingRights = CastlingRights : u.FiftyMove = FiftyMove : u.FullMoveNumber = FullMoveNumber
         ' Flag -1 marks the record as a null move, and IsRepetition stops scanning when it reaches
         ' one.
-        u.Key = Key : u.PawnKey = PawnKey : u.Flag = -1 : u.FromSq = -1 : u.ToSq = -1 : u.MovedPiece = 0 : u.PromoCode = 0 : u.CastleRookFrom = -1 : u.CastleRookTo = -1 : u.EpCapturedSq = -1
+        u.Key = Key : u.PawnKey = PawnKey : u.Flag = -1 : u.FromSq = -1 : u.ToSq = -1 : u.MovedPiece = PieceCodes.Empty : u.PromoCode = PieceCodes.Empty : u.CastleRookFrom = -1 : u.CastleRookTo = -1 : u.EpCapturedSq = -1
         If EnPassantSquare >= 0 Then Key = Key Xor Zobrist.EnPassantKeys(Bitboard.FileOf(EnPassantSquare))
         EnPassantSquare = -1 : Key = Key Xor Zobrist.SideKey : SideToMove = SideToMove Xor 1 : FiftyMove += 1 : UndoData(ui) = u
     End Sub

@@ -11,7 +11,7 @@ Public Module See
         Dim toSq As Integer = m.ToSq
         Dim fromSq As Integer = m.FromSq
         Dim moving As Integer = pos.Mailbox(fromSq)
-        If moving = 0 Then Return 0
+        If moving = PieceCodes.Empty Then Return 0
 
         Dim us As Integer = PieceCodes.ColorOf(moving)
         Dim movingType As PieceType = PieceCodes.PieceTypeOf(moving)
@@ -32,9 +32,9 @@ Public Module See
 
         Dim occ As ULong = pos.AllPieces
         If m.IsEnPassant Then
-            ' The en-passant victim is not on toSq but one rank behind it (toSq - 8 for color
-            ' 0). It must leave the occupancy so it blocks no ray.
-            Dim dir As Integer = If(us = 0, 8, -8)
+            ' The en-passant victim is not on toSq but one rank behind it (toSq - 8 for
+            ' White). It must leave the occupancy so it blocks no ray.
+            Dim dir As Integer = If(us = Color.White, 8, -8)
             occ = occ Xor Bitboard.Bit(toSq - dir)
         End If
 
