@@ -139,18 +139,18 @@ Public Class TranspositionTable
         ' Prefers the shallowest entry from an older search. Only when all four entries are
         ' current is the shallowest overall replaced, with ties going to the lowest slot.
         Dim victim As Integer = -1
-        Dim victimScore As Integer = Integer.MaxValue
+        Dim victimDepth As Integer = Integer.MaxValue
         For k As Integer = 0 To BucketSize - 1
             Dim e = entries(base + k)
-            If e.Age <> generation AndAlso e.Depth < victimScore Then
-                victimScore = e.Depth
+            If e.Age <> generation AndAlso e.Depth < victimDepth Then
+                victimDepth = e.Depth
                 victim = base + k
             End If
         Next k
         If victim < 0 Then
             For k As Integer = 0 To BucketSize - 1
-                If entries(base + k).Depth < victimScore Then
-                    victimScore = entries(base + k).Depth
+                If entries(base + k).Depth < victimDepth Then
+                    victimDepth = entries(base + k).Depth
                     victim = base + k
                 End If
             Next k
