@@ -685,16 +685,7 @@ Public Class Engine
     ' falling back to the first legal move when none is given.
     Private Sub ReportBestMove(bm As UShort)
         ' This path has no claim or epoch check because it runs with no worker active.
-        If bm = 0 Then
-            Dim ml(255) As Move
-            Dim moveCount As Integer = MoveGen.GenerateMoves(Pos, ml, False)
-            For i = 0 To moveCount - 1
-                If Pos.MoveIsLegal(ml(i)) Then
-                    bm = ml(i).Value
-                    Exit For
-                End If
-            Next
-        End If
+        If bm = 0 Then bm = FirstLegalMove(Pos)
         If bm = 0 Then
             Console.WriteLine("bestmove 0000")
         Else
